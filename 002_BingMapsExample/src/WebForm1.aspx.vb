@@ -30,10 +30,10 @@ Public Class WebForm1
         ' UseNewLine is Shared, so setting it here changes it for every BingMap in the
         ' application, not only BingMap1.
         BingMaps.BingMaps.BingMap.UseNewLine = True
-        BingMap1.MapType = BingMaps.BingMaps.BingMap.MapTypeIDEnum.road
+        BingMap1.MapType = BingMaps.BingMaps.BingMap.MapTypeEnum.Road
 
         ' This layer also receives the pushpins created near the end of this method.
-        Dim l1 As BingMaps.BingMaps.BingMap.Layer = BingMap1.AddLayer("nLayer1", BingMaps.BingMaps.BingMap.LayerType.dynamicLayer, True, 0, True)
+        Dim l1 As BingMaps.BingMaps.BingMap.Layer = BingMap1.AddLayer("nLayer1", "", BingMaps.BingMaps.BingMap.LayerType.Pushpin, True, 0, True)
         l1.AddPushpin("UW02", -31.57733, 28.765260)
         l1.AddPushpin("UW03", -31.55852, 28.79329)
         l1.AddPushpin("UW04", -31.56245, 28.80069)
@@ -41,7 +41,7 @@ Public Class WebForm1
         l1.AddPushpin("FW02", -31.98678, 28.13765)
         l1.AddPushpin("FW03", -31.81802, 28.763460)
 
-        Dim l2 As BingMaps.BingMaps.BingMap.Layer = BingMap1.AddLayer("lLayer", BingMaps.BingMaps.BingMap.LayerType.Graphical, True, 0, True)
+        Dim l2 As BingMaps.BingMaps.BingMap.Layer = BingMap1.AddLayer("lLayer", "", BingMaps.BingMaps.BingMap.LayerType.Polyline, True, 0, True)
 
         Dim poly As New BingMaps.BingMaps.BingMap.Polyline
         poly.StrokeColor = Drawing.Color.Red
@@ -66,7 +66,7 @@ Public Class WebForm1
         ' The polyline is fully configured, including its ID, before it is handed to the layer.
         l2.AddPolyline(poly)
 
-        Dim l3 As BingMaps.BingMaps.BingMap.Layer = BingMap1.AddLayer("pLayer", BingMaps.BingMaps.BingMap.LayerType.Polygonal, True, 0, True)
+        Dim l3 As BingMaps.BingMaps.BingMap.Layer = BingMap1.AddLayer("pLayer", "", BingMaps.BingMaps.BingMap.LayerType.Polygon, True, 0, True)
         Dim cl As BingMaps.BingMaps.BingMap.Polygon
         cl = New BingMaps.BingMaps.BingMap.Polygon
         cl.FillColor = Drawing.Color.BlueViolet
