@@ -4,18 +4,12 @@ Public Class WebForm1
     Inherits System.Web.UI.Page
 
     ''' <summary>
-    ''' Builds the map on first load: display options and size, then three layers for pins, the
+    ''' Builds the map on every request: display options and size, then three layers for pins, the
     ''' route line and the shaded area, then extra pins added to the first layer.
     ''' </summary>
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim __EVENTTARGET As String = Request.Params.Get(postEventSourceID)
         Dim __EVENTARGUMENT As String = Request.Params.Get(postEventArgumentID)
-
-        ' Postbacks return here, so the map setup below runs only on the first request for the
-        ' page.
-        If IsPostBack = True Then
-            Return
-        End If
 
         BingMap1.UseBingTheme = True
         BingMap1.ShowTraffic = False
@@ -109,6 +103,6 @@ Public Class WebForm1
     End Sub
 
     Private Sub btnPrint_Click(sender As Object, e As EventArgs) Handles btnPrint.Click
-
+        BingMap1.Print = True
     End Sub
 End Class
