@@ -28,9 +28,8 @@ Public Class BingMap
     Private Const ContainerId As String = "mapDiv"
     Private Const DefaultContainerTag As String = "div"
     ''' <summary>
-    ''' The literal name "map" also appears inside script bodies: mapViewChanged calls map.getZoom()
-    ''' and PolygonChangeColor uses map.entities. Changing this constant alone leaves those pointing
-    ''' at the old name.
+    ''' The literal name "map" also appears inside script bodies: mapViewChanged calls map.getZoom().
+    ''' Changing this constant alone leaves that pointing at the old name.
     ''' </summary>
     Private Const BingMapVariableName As String = "map"
     Private Const BingMapControlHref As String = "http://ecn.dev.virtualearth.net/mapcontrol/mapcontrol.ashx?v={0}"
@@ -599,6 +598,7 @@ Public Class BingMap
         End Sub
 
         Public Sub New(sDescription As String)
+            Points = New System.Collections.Generic.List(Of Point)
             Description = sDescription
         End Sub
 
@@ -630,6 +630,7 @@ Public Class BingMap
         Public Property FillOpacity As Double = 0.5
 
         Public Sub New(sDescription As String)
+            Points = New System.Collections.Generic.List(Of Point)
             Description = sDescription
         End Sub
 
@@ -807,7 +808,7 @@ Public Class BingMap
                 End If
             Else
 
-                js.AppendFormat(CultureInfo.InvariantCulture, "var {0}_pnIboxLoc = new Microsoft.Maps.Location({1},{2});", ID, Lat.ToString(), Lng.ToString())
+                js.AppendFormat(CultureInfo.InvariantCulture, "var {0}_pnIboxLoc = new Microsoft.Maps.Location({1},{2});", ID, Lat, Lng)
                 If UseNewLine Then
                     js.AppendLine()
                 End If
@@ -1796,7 +1797,7 @@ Public Class BingMap
 
             options.AppendFormat(CultureInfo.InvariantCulture, "mapTypeId: Microsoft.Maps.MapTypeId.{0},", MapType.ToString().ToLower())
             options.AppendFormat(CultureInfo.InvariantCulture, "zoom: {0},", Zoom.ToString())
-            options.AppendFormat(CultureInfo.InvariantCulture, "center: new Microsoft.Maps.Location({0}, {1}),", Lat.ToString(), Lng.ToString())
+            options.AppendFormat(CultureInfo.InvariantCulture, "center: new Microsoft.Maps.Location({0}, {1}),", Lat, Lng)
             options.AppendFormat(CultureInfo.InvariantCulture, "showScaleBar: {0},", ShowScaleBar.ToString().ToLower())
             options.AppendFormat(CultureInfo.InvariantCulture, "padding: {0},", Padding.ToString())
             options.AppendFormat(CultureInfo.InvariantCulture, "enableClickableLogo: {0},", EnableClickableLogo.ToString().ToLower())
@@ -1970,9 +1971,9 @@ Public Class BingMap
         ' Returns the "lat:lon:zoom" string saved by mapViewChanged, or null if none was saved.
         AddScript("getLastPosition", "", "var lastloc = readCookie('LastLocation');", "return lastloc;")
         AddScript("SetZoom", "e", "<map>.setView({zoom:e});")
-        AddScript("GetCenter", "", "return <map>.GetCenter;")
+        AddScript("GetCenter", "", "return <map>.getCenter();")
         ' Depends on jQuery and PrintElement.js, both registered in OnPreRender.
-        AddScript("printMap1", "", "$('mapDiv').printElement();")
+        AddScript("printMap1", "", "$('#mapDiv').printElement();")
     End Sub
 
     ' <summary>
@@ -1985,12 +1986,12 @@ Public Class BingMap
     Public Sub PolygonChangeColor(PolygonID As String, FillColor As Drawing.Color, StrokeColor As Drawing.Color)
         ' A local builder, separate from the js field.
         Dim js As New StringBuilder
-        js.AppendFormat(CultureInfo.InvariantCulture, "var {0}_polygonToChange = map.entities.get({0});", PolygonID)
+        js.AppendFormat(CultureInfo.InvariantCulture, "var {0}_polygonToChange = {0};", PolygonID)
         If UseNewLine Then
             js.AppendLine()
         End If
         ' Colours keep their own alpha, e.g. Color.Blue gives "255,0,0,255".
-        js.AppendFormat(CultureInfo.InvariantCulture, "{0}_polygonToChange.setOptions({{fillColor: {1}, strokeColor: {2}}});", PolygonID, GetARGB(FillColor), GetARGB(StrokeColor))
+        js.AppendFormat(CultureInfo.InvariantCulture, "{0}_polygonToChange.setOptions({{fillColor: new Microsoft.Maps.Color({1}), strokeColor: new Microsoft.Maps.Color({2})}});", PolygonID, GetARGB(FillColor), GetARGB(StrokeColor))
         If UseNewLine Then
             js.AppendLine()
         End If
@@ -2126,6 +2127,7 @@ Public Class BingMap
         writer.AddStyleAttribute(HtmlTextWriterStyle.Position, "absolute")
         writer.RenderBeginTag(DefaultContainerTag)
         writer.RenderEndTag()
+        RenderChildren(writer)
 
         ' The Google branch renders only pushpins, layer bounds, info windows, map options and
         ' infobox contents. Polygons, polylines, traffic, the explicit position and the theme are
@@ -2133,8 +2135,8 @@ Public Class BingMap
         If UseGoogle Then
             ' Added at Render time, so these two exist only for Google maps. They write into the
             ' hidden inputs that CreateChildControls creates with these IDs.
-            AddScript("SaveZoom", "", "document.getElementById('zoomLevel').innerText = <map>.getZoom();")
-            AddScript("SaveCenter", "", "document.getElementById('centerLocation').innerText = <map>.getCenter();")
+            AddScript("SaveZoom", "", "document.getElementById('zoomLevel').value = <map>.getZoom();")
+            AddScript("SaveCenter", "", "document.getElementById('centerLocation').value = <map>.getCenter();")
             js.AppendFormat(CultureInfo.InvariantCulture, "var mDiv = document.getElementById('{0}');", ContainerId)
             js.AppendFormat(CultureInfo.InvariantCulture, "var {0}_options = {{{1}}};", BingMapVariableName, GetOptions())
             js.AppendFormat(CultureInfo.InvariantCulture, "var {0} = new google.maps.Map(mDiv, {0}_options);", BingMapVariableName)
@@ -2176,6 +2178,7 @@ Public Class BingMap
             For Each con As InfoboxContent In InfoboxContents
                 con.Render(js)
             Next
+            If Print Then js.Append("printMap1();")
             ' Result keeps the full script so page code can read it after Render.
             Result = js.ToString()
         Else
@@ -2365,6 +2368,10 @@ Public Class BingMap
             For Each opt As MapOption In MapOptions
                 opt.Render(js, BingMapVariableName)
             Next
+
+            ' Print calls the map's own print function from here, inside the theme's callback where
+            ' that function lives.
+            If Print Then js.Append("printMap1();")
 
             ' Closes the loadModule call opened for the Bing theme. The first brace ends the
             ' callback function and the second ends the options object; then come ")" and ";".
