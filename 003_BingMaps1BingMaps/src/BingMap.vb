@@ -420,9 +420,10 @@ Public Class BingMap
         MyBase.OnLoad(e)
     End Sub
 
-    Protected Overrides Sub OnPreRender(ByVal e As EventArgs)
-        MyBase.OnPreRender(e)
-
+    ''' <summary>
+    ''' Runs before Render (from OnPreRender) and from any method that writes the map's name early.
+    ''' </summary>
+    Private Sub SetBingMapVariableName()
         ' The variable name is fixed once, here before Render, because every generated
         ' statement refers to it. With UseClientID the name becomes map_ plus the client id,
         ' e.g. a client id of Main_Map gives map_Main_Map, so several maps on one page do not
@@ -434,6 +435,11 @@ Public Class BingMap
                 BingMapVariableName = BingMapRootName
             End If
         End If
+    End Sub
+
+    Protected Overrides Sub OnPreRender(ByVal e As EventArgs)
+        MyBase.OnPreRender(e)
+        SetBingMapVariableName()
 
         ' Embedded scripts are looked up in this type's assembly, so these names must match
         ' the embedded resource names.
@@ -497,7 +503,7 @@ Public Class BingMap
             sReturn.AppendFormat(CultureInfo.InvariantCulture, "visible: {0},", Visible.ToString.ToLower)
             sReturn.AppendFormat(CultureInfo.InvariantCulture, "width: {0},", Width)
             sReturn.AppendFormat(CultureInfo.InvariantCulture, "height: {0},", Height)
-            sReturn.AppendFormat(CultureInfo.InvariantCulture, "typeName: {0},", ID)  ' used to change style classes
+            sReturn.AppendFormat(CultureInfo.InvariantCulture, "typeName: '{0}',", ID)  ' used to change style classes
             sReturn.AppendFormat(CultureInfo.InvariantCulture, "draggable: {0},", Draggable.ToString.ToLower)
             ' The HTML content is escaped for a string literal and wrapped in double quotes,
             ' so quotes and line breaks in the markup stay inside the literal.
@@ -901,12 +907,13 @@ Public Class BingMap
     ''' <remarks></remarks>
     Public Sub PushPinShowOnClick(ppParent As String, sID As String)
         Dim sEventString As New StringBuilder
+        SetBingMapVariableName()
 
-        sEventString.AppendFormat(CultureInfo.InvariantCulture, "Microsoft.Maps.Events.addHandler({0}, 'click', {0}_IBox.setOptions({{ visible:true }}));", sID)
+        sEventString.AppendFormat(CultureInfo.InvariantCulture, "Microsoft.Maps.Events.addHandler({0}, 'click', function () {{ {1}.setOptions({{ visible:true }}); }});", ppParent, sID)
         If UseNewLine Then
             sEventString.AppendLine()
         End If ' Running on the same line tests spacing. If there is no spacing, errors are thrown spuriously.
-        sEventString.AppendFormat(CultureInfo.InvariantCulture, "Microsoft.Maps.Events.addHandler({0}, 'viewchange', {1}_IBox.setOptions({{ visible:false }}));", ppParent, sID)
+        sEventString.AppendFormat(CultureInfo.InvariantCulture, "Microsoft.Maps.Events.addHandler({0}, 'viewchange', function () {{ {1}.setOptions({{ visible:false }}); }});", BingMapVariableName, sID)
         If UseNewLine Then
             sEventString.AppendLine()
         End If ' Running on the same line tests spacing. If there is no spacing, errors are thrown spuriously.
@@ -1130,19 +1137,19 @@ Public Class BingMap
             If UseNewLine Then
                 js.AppendLine()
             End If
-            js.AppendFormat(CultureInfo.InvariantCulture, "{0}_Click = Microsoft.Maps.Events.addHandler({0}, 'click', {1}.setOptions({{ visible:true }}));", pB.ParentPP, pB.ID)
+            js.AppendFormat(CultureInfo.InvariantCulture, "{0}_Click = Microsoft.Maps.Events.addHandler({0}, 'click', function () {{ {1}.setOptions({{ visible:true }}); }});", pB.ParentPP, pB.ID)
             If UseNewLine Then
                 js.AppendLine()
             End If
-            js.AppendFormat(CultureInfo.InvariantCulture, "{0}_MouseOver = Microsoft.Maps.Events.addHandler({0}, 'mouseover', ({1}.setOptions({{ visible:true }})));", pB.ParentPP, pB.ID)
+            js.AppendFormat(CultureInfo.InvariantCulture, "{0}_MouseOver = Microsoft.Maps.Events.addHandler({0}, 'mouseover', function () {{ {1}.setOptions({{ visible:true }}); }});", pB.ParentPP, pB.ID)
             If UseNewLine Then
                 js.AppendLine()
             End If
-            js.AppendFormat(CultureInfo.InvariantCulture, "{0}_MouseOut = Microsoft.Maps.Events.addHandler({0}, 'mouseout', {1}.setOptions({{ visible:false }}));", pB.ParentPP, pB.ID)
+            js.AppendFormat(CultureInfo.InvariantCulture, "{0}_MouseOut = Microsoft.Maps.Events.addHandler({0}, 'mouseout', function () {{ {1}.setOptions({{ visible:false }}); }});", pB.ParentPP, pB.ID)
             If UseNewLine Then
                 js.AppendLine()
             End If
-            js.AppendFormat(CultureInfo.InvariantCulture, "{0}_ViewChange = Microsoft.Maps.Events.addHandler({0}, 'viewchange', {1}.setOptions({{ visible:false }}));", BingMapVariableName, pB.ID)
+            js.AppendFormat(CultureInfo.InvariantCulture, "{0}_ViewChange = Microsoft.Maps.Events.addHandler({0}, 'viewchange', function () {{ {1}.setOptions({{ visible:false }}); }});", BingMapVariableName, pB.ID)
             If UseNewLine Then
                 js.AppendLine()
             End If
@@ -1277,11 +1284,11 @@ Public Class BingMap
 
         Dim js As New StringBuilder
 
-        js.AppendFormat(CultureInfo.InvariantCulture, "var {0}_polygonToChange = map.entities.get({0});", PolygonID)
+        js.AppendFormat(CultureInfo.InvariantCulture, "var {0}_polygonToChange = {0};", PolygonID)
         If UseNewLine Then
             js.AppendLine()
         End If
-        js.AppendFormat(CultureInfo.InvariantCulture, "{0}_polygonToChange.setOptions({{fillColor: {1}, strokeColor: {2}}});", PolygonID, FillColor, StrokeColor)
+        js.AppendFormat(CultureInfo.InvariantCulture, "{0}_polygonToChange.setOptions({{fillColor: new Microsoft.Maps.Color({1}), strokeColor: new Microsoft.Maps.Color({2})}});", PolygonID, FillColor, StrokeColor)
         If UseNewLine Then
             js.AppendLine()
         End If
