@@ -26,7 +26,10 @@ install() {
 
 build() {
     mkdir -p "$RUN/odbc"
+    gcc -shared -fPIC -O2 -o "$RUN/odbc/libdbase-stand-in.so" stubs/odbc/dbase.c
+    printf '[Microsoft dBase Driver (*.dbf)]\nDescription = dBase stand-in (stubs/odbc)\nDriver = %s\n' "$RUN/odbc/libdbase-stand-in.so" > "$RUN/odbc/odbcinst.ini"
     dotnet build 002_BingMapsExample/src/BingMapsExample.vbproj
+    dotnet build tests/TestSite/TestSite.vbproj
     dotnet build tests/BingMaps.Tests/BingMaps.Tests.vbproj
 }
 
@@ -38,10 +41,13 @@ mono_config() {
     export MONO_CFG_DIR=$RUN/etc
 }
 
+# Serves the site at / and, given "tests", the tests' own pages at /tests.
 serve() {
+    local apps=/:$SITE/
+    [ "${1:-}" = tests ] && apps=$apps,/tests:$ROOT/tests/TestSite/
     mono_config
     sed -e "s|@RUN@|$RUN|g; s|@ROOT@|$ROOT|g; s|@SITE@|$SITE|g; s|@PORT@|$PORT|g; s|@FCGI@|$FCGI|g" stubs/nginx.conf > "$RUN/nginx.conf"
-    fastcgi-mono-server4 /applications=/:"$SITE"/ /socket=tcp:127.0.0.1:$FCGI > "$RUN/fastcgi.log" 2>&1 &
+    fastcgi-mono-server4 /applications="$apps" /socket=tcp:127.0.0.1:$FCGI > "$RUN/fastcgi.log" 2>&1 &
     echo $! > "$RUN/fastcgi.pid"
     nginx -c "$RUN/nginx.conf" -g 'daemon off;' &
     echo $! > "$RUN/nginx.serve.pid"
@@ -66,7 +72,7 @@ case "${1:-}" in
     test)
         install; build
         trap stop EXIT
-        serve
+        serve tests
         rm -rf "$RUN/results"
         dotnet test tests/BingMaps.Tests/BingMaps.Tests.vbproj --no-build --logger "trx;LogFileName=results.trx" --results-directory "$RUN/results"
         ;;

@@ -103,6 +103,7 @@ Microsoft.Maps = (function () {
     element.className = (element.className + ' MicrosoftMap').replace(/^ /, '');
     element.style.overflow = 'hidden';
     this._view = document.createElement('div');
+    this._view.className = 'MapView';
     this._view.style.cssText = 'position:absolute;left:0;top:0;width:100%;height:100%;';
     element.appendChild(this._view);
     element.addEventListener('click', function (ev) {
@@ -150,97 +151,117 @@ Microsoft.Maps = (function () {
     return fromWorld(point.x - this.getWidth() / 2 + c.x, point.y - this.getHeight() / 2 + c.y, this._options.zoom);
   };
 
-  /* Draws the whole view again: the background by map type, then every visible entity. */
+  /* Draws the view again: the background by map type, then every visible entity. Each entity keeps
+     its own element from one drawing to the next, as on the real map, so what page scripts set on
+     those elements stays. */
   M.Map.prototype._draw = function () {
-    var map = this, view = this._view, o = this._options;
-    view.innerHTML = '';
+    var map = this, view = this._view, o = this._options, used = [];
     view.setAttribute('data-maptype', o.mapTypeId);
     view.setAttribute('data-zoom', o.zoom);
     view.setAttribute('data-center', o.center.latitude.toFixed(5) + ',' + o.center.longitude.toFixed(5));
     view.style.background = { aerial: '#3b5d3a', birdseye: '#4a5d3a', hybrid: '#46603f' }[o.mapTypeId] || '#f2efe9';
     if (o.theme) view.setAttribute('data-theme', 'BingTheme');
     if (o.credentials !== undefined) view.setAttribute('data-credentials', o.credentials);
-    this._svg = document.createElementNS(SVG, 'svg');
-    this._svg.setAttribute('width', '100%'); this._svg.setAttribute('height', '100%');
-    this._svg.style.cssText = 'position:absolute;left:0;top:0;';
-    view.appendChild(this._svg);
+    if (!this._svg) {
+      this._svg = document.createElementNS(SVG, 'svg');
+      this._svg.setAttribute('width', '100%'); this._svg.setAttribute('height', '100%');
+      this._svg.style.cssText = 'position:absolute;left:0;top:0;';
+      view.appendChild(this._svg);
+    }
     var walk = function (collection) {
       if (!collection.getVisible()) return;
       for (var i = 0; i < collection._items.length; i++) {
         var e = collection._items[i];
-        if (e._items) walk(e); else if (e.getVisible()) map['_draw_' + e._type](e);
+        if (e._items) walk(e);
+        else if (e.getVisible()) {
+          var el = e._el || (e._el = map['_create_' + e._type](e));
+          map['_draw_' + e._type](e, el);
+          (el.namespaceURI === SVG ? map._svg : view).appendChild(el);
+          used.push(el);
+        }
       }
     };
     walk(this.entities);
+    var old = Array.prototype.slice.call(view.childNodes).concat(Array.prototype.slice.call(this._svg.childNodes));
+    for (var i = 0; i < old.length; i++) {
+      if (old[i] !== this._svg && used.indexOf(old[i]) < 0) old[i].parentNode.removeChild(old[i]);
+    }
   };
   M.Map.prototype._points = function (locations) {
     var out = [];
     for (var i = 0; i < locations.length; i++) { var p = this.tryLocationToPixel(locations[i]); out.push(p.x.toFixed(1) + ',' + p.y.toFixed(1)); }
     return out.join(' ');
   };
-  M.Map.prototype._draw_polyline = function (line) {
-    var el = document.createElementNS(SVG, 'polyline'), o = line._options;
+  M.Map.prototype._create_polyline = function () { return document.createElementNS(SVG, 'polyline'); };
+  M.Map.prototype._draw_polyline = function (line, el) {
+    var o = line._options;
     el.setAttribute('class', 'MapPolyline');
     el.setAttribute('points', this._points(line._locations));
     el.setAttribute('fill', 'none');
     el.setAttribute('stroke', String(o.strokeColor || 'blue'));
     el.setAttribute('stroke-width', o.strokeThickness || 1);
     if (o.strokeDashArray) el.setAttribute('stroke-dasharray', o.strokeDashArray);
-    this._svg.appendChild(el);
   };
-  M.Map.prototype._draw_polygon = function (area) {
-    var el = document.createElementNS(SVG, 'polygon'), o = area._options;
+  M.Map.prototype._create_polygon = function () { return document.createElementNS(SVG, 'polygon'); };
+  M.Map.prototype._draw_polygon = function (area, el) {
+    var o = area._options;
     el.setAttribute('class', 'MapPolygon');
     el.setAttribute('points', this._points(area._locations));
     el.setAttribute('fill', String(o.fillColor || 'rgba(0,0,255,0.5)'));
     el.setAttribute('stroke', String(o.strokeColor || 'blue'));
     el.setAttribute('stroke-width', o.strokeThickness === undefined ? 1 : o.strokeThickness);
     if (o.strokeDashArray) el.setAttribute('stroke-dasharray', o.strokeDashArray);
-    this._svg.appendChild(el);
   };
   function listen(el, entity, names) {
-    var handlers = entity._handlers || {}, attached = [];
-    for (var name in handlers) { if (handlers[name].length) attached.push(name); }
-    el.setAttribute('data-events', attached.join(' '));
     for (var i = 0; i < names.length; i++) (function (name) {
       el.addEventListener(name, function (ev) { ev.stopPropagation(); fire(entity, name); });
     })(names[i]);
   }
-  M.Map.prototype._draw_pushpin = function (pin) {
-    var o = pin._options, p = this.tryLocationToPixel(pin._location), anchor = o.anchor || new M.Point(12, 39);
-    var el = document.createElement('div'), img = document.createElement('img');
-    el.className = o.typeName || 'MapPushpinBase';
+  function attached(el, entity) {
+    var handlers = entity._handlers || {}, names = [];
+    for (var name in handlers) { if (handlers[name].length) names.push(name); }
+    el.setAttribute('data-events', names.join(' '));
+  }
+  M.Map.prototype._create_pushpin = function (pin) {
+    var el = document.createElement('div'), img = document.createElement('img'), o = pin._options;
     el.setAttribute('data-entity', 'pushpin');
-    el.style.cssText = 'position:absolute;cursor:pointer;left:' + (p.x - anchor.x) + 'px;top:' + (p.y - anchor.y) + 'px;width:' + (o.width || 25) + 'px;height:' + (o.height || 39) + 'px;';
     img.src = o.icon || 'data:image/svg+xml,' + encodeURIComponent('<svg xmlns="' + SVG + '" width="25" height="39"><path d="M12 38 L2 14 A11 11 0 1 1 23 14 Z" fill="#e0402a"/></svg>');
     img.style.cssText = 'width:100%;height:100%;';
+    el.appendChild(img);
     if (o.hoverIcon) {
       el.addEventListener('mouseover', function () { img.src = o.hoverIcon; });
-      el.addEventListener('mouseout', function () { img.src = o.icon || img.src; });
+      el.addEventListener('mouseout', function () { img.src = o.icon; });
     }
-    el.appendChild(img);
     if (o.text) {
       var label = document.createElement('span'), offset = o.textOffset || new M.Point(0, 5);
       label.textContent = o.text;
       label.style.cssText = 'position:absolute;white-space:nowrap;left:' + offset.x + 'px;top:' + offset.y + 'px;';
       el.appendChild(label);
     }
-    if (o.htmlContent) { el.innerHTML = o.htmlContent; }
+    if (o.htmlContent) el.innerHTML = o.htmlContent;
     listen(el, pin, ['click', 'mouseover', 'mouseout']);
-    this._view.appendChild(el);
+    return el;
   };
-  M.Map.prototype._draw_infobox = function (box) {
-    var o = box._options, p = this.tryLocationToPixel(box._location), offset = o.offset || new M.Point(0, 0);
+  M.Map.prototype._draw_pushpin = function (pin, el) {
+    var o = pin._options, p = this.tryLocationToPixel(pin._location), anchor = o.anchor || new M.Point(12, 39);
+    el.className = o.typeName || 'MapPushpinBase';
+    el.style.cssText = 'position:absolute;cursor:pointer;left:' + (p.x - anchor.x) + 'px;top:' + (p.y - anchor.y) + 'px;width:' + (o.width || 25) + 'px;height:' + (o.height || 39) + 'px;';
+    attached(el, pin);
+  };
+  M.Map.prototype._create_infobox = function () {
     var el = document.createElement('div');
     el.className = 'Infobox';
     el.setAttribute('data-entity', 'infobox');
+    return el;
+  };
+  M.Map.prototype._draw_infobox = function (box, el) {
+    var o = box._options, p = this.tryLocationToPixel(box._location), offset = o.offset || new M.Point(0, 0);
     el.style.cssText = 'position:absolute;background:#fff;border:1px solid #888;padding:4px;overflow:hidden;left:' + (p.x + offset.x) +
       'px;top:' + (p.y - offset.y - (o.height || 126)) + 'px;width:' + (o.width || 256) + 'px;height:' + (o.height || 126) + 'px;z-index:' + (1000 + (o.zIndex || 0)) + ';';
-    if (o.htmlContent) el.innerHTML = o.htmlContent;
-    else el.innerHTML = (o.title ? '<div class="infobox-title"></div>' : '') + '<div class="infobox-body"></div>';
-    if (!o.htmlContent && o.title) el.firstChild.textContent = o.title;
-    if (!o.htmlContent) el.lastChild.textContent = o.description || '';
-    this._view.appendChild(el);
+    if (o.htmlContent) { el.innerHTML = o.htmlContent; return; }
+    el.innerHTML = (o.title ? '<div class="infobox-title"></div>' : '') + '<div class="infobox-body"></div>';
+    if (o.title) el.firstChild.textContent = o.title;
+    el.lastChild.textContent = o.description || '';
   };
 
   /* Modules: loadModule makes the module's members and then calls back, as the real one does
