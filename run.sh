@@ -14,7 +14,7 @@ export MONO_IOMAP=all ODBCSYSINI=$RUN/odbc BINGMAPS_URL=http://127.0.0.1:$PORT B
 
 install() {
     local need=() p
-    for p in mono-devel mono-fastcgi-server4 nginx-light chromium unixodbc-dev libodbc2 gcc; do
+    for p in mono-devel mono-fastcgi-server4 nginx-light chromium unixodbc-dev libodbc2 gcc curl; do
         dpkg -s "$p" >/dev/null 2>&1 || need+=("$p")
     done
     if [ ${#need[@]} -gt 0 ]; then
