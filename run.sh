@@ -10,7 +10,7 @@ RUN=$ROOT/.run
 PORT=${BINGMAPS_PORT:-8080}
 FCGI=${BINGMAPS_FCGI_PORT:-9123}
 SITE=$ROOT/002_BingMapsExample/src
-export MONO_IOMAP=all ODBCSYSINI=$RUN/odbc BINGMAPS_URL=http://127.0.0.1:$PORT BINGMAPS_ROOT=$ROOT
+export MONO_IOMAP=all ODBCSYSINI=$RUN/odbc BINGMAPS_URL=http://127.0.0.1:$PORT
 
 install() {
     local need=() p

@@ -49,8 +49,6 @@ Microsoft.Maps = (function () {
 
   M.Pushpin = function (location, options) { Entity.call(this, 'pushpin', options); this._location = location; };
   M.Pushpin.prototype = new Entity('pushpin');
-  M.Pushpin.prototype.getLocation = function () { return this._location; };
-  M.Pushpin.prototype.setLocation = function (l) { this._location = l; if (this._changed) this._changed(); };
   M.Pushpin.prototype.getHeight = function () { return this._options.height || 39; };
 
   M.Polyline = function (locations, options) { Entity.call(this, 'polyline', options); this._locations = locations; };
@@ -74,7 +72,6 @@ Microsoft.Maps = (function () {
     if (this._changed) { setOwner(entity, this._changed); this._changed(); }
   };
   M.EntityCollection.prototype.get = function (index) { return this._items[index]; };
-  M.EntityCollection.prototype.getLength = function () { return this._items.length; };
   M.EntityCollection.prototype.indexOf = function (entity) { return this._items.indexOf(entity); };
   M.EntityCollection.prototype.removeAt = function (index) {
     var removed = this._items.splice(index, 1)[0];
@@ -115,7 +112,6 @@ Microsoft.Maps = (function () {
   };
   M.Map.prototype.getCenter = function () { return this._options.center; };
   M.Map.prototype.getZoom = function () { return this._options.zoom; };
-  M.Map.prototype.getMapTypeId = function () { return this._options.mapTypeId; };
   M.Map.prototype.getWidth = function () { return this._element.clientWidth; };
   M.Map.prototype.getHeight = function () { return this._element.clientHeight; };
   M.Map.prototype.setOptions = function (options) { extend(this._options, options || {}); this._viewChanged(); };
@@ -265,18 +261,17 @@ Microsoft.Maps = (function () {
   };
 
   /* Modules: loadModule makes the module's members and then calls back, as the real one does
-     once the module's script has arrived. */
+     once the module's script has arrived. Here no module's script arrives on its own, so the
+     signal that such a script gives, moduleLoaded, has nothing to do. */
   var modules = {
     'Microsoft.Maps.Themes.BingTheme': function () { M.Themes = { BingTheme: function () { this.name = 'BingTheme'; } }; },
     'Microsoft.Maps.Traffic': function () {
       M.Traffic = { TrafficLayer: function (map) { this.show = function () { map._view.setAttribute('data-traffic', 'shown'); }; this.hide = function () { map._view.removeAttribute('data-traffic'); }; } };
     }
   };
-  var loaded = {};
-  M.moduleLoaded = function (name) { loaded[name] = true; };
+  M.moduleLoaded = function (name) { };
   M.loadModule = function (name, options) {
     if (modules[name]) modules[name]();
-    loaded[name] = true;
     if (options && options.callback) setTimeout(options.callback, 0);
   };
 

@@ -63,10 +63,8 @@ google.maps = (function () {
   };
   G.Map.prototype.getZoom = function () { return this._options.zoom; };
   G.Map.prototype.getCenter = function () { return this._options.center; };
-  G.Map.prototype.getDiv = function () { return this._element; };
   G.Map.prototype.setOptions = function (options) { extend(this._options, options || {}); this._draw(); };
   G.Map.prototype.setCenter = function (center) { this._options.center = center; this._draw(); };
-  G.Map.prototype.setZoom = function (zoom) { this._options.zoom = zoom; this._draw(); };
   G.Map.prototype.fitBounds = function (bounds) {
     var zoom = 19, w = this._element.clientWidth, h = this._element.clientHeight;
     while (zoom > 1) {
@@ -124,21 +122,13 @@ google.maps = (function () {
     this._map = map;
     if (map) { map._markers.push(this); map._draw(); }
   };
-  G.Marker.prototype.getPosition = function () { return this._options.position; };
-  G.Marker.prototype.getTitle = function () { return this._options.title; };
 
   G.InfoWindow = function (options) { this._options = extend({}, options || {}); };
   G.InfoWindow.prototype.setContent = function (content) { this._options.content = content; if (this._map) this._map._draw(); };
-  G.InfoWindow.prototype.getContent = function () { return this._options.content; };
   G.InfoWindow.prototype.open = function (map, anchor) {
     this._map = map; this._anchor = anchor;
     if (map._windows.indexOf(this) < 0) map._windows.push(this);
     map._draw();
-  };
-  G.InfoWindow.prototype.close = function () {
-    if (!this._map) return;
-    this._map._windows.splice(this._map._windows.indexOf(this), 1);
-    this._map._draw(); this._map = null;
   };
   return G;
 })();
