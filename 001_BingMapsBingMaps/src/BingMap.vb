@@ -405,7 +405,7 @@ Public Class BingMap
                 AddPushpin(nPin)
                 Return (nPin)
             Else
-                Throw New Exception("The layer type is not of type polyline.")
+                Throw New Exception("The layer type is not of type pushpin.")
             End If
 
         End Function
@@ -435,7 +435,7 @@ Public Class BingMap
 
                 Return (nPin)
             Else
-                Throw New Exception("The layer type is not of type polyline.")
+                Throw New Exception("The layer type is not of type pushpin.")
             End If
 
         End Function
@@ -452,7 +452,7 @@ Public Class BingMap
 
                 Return (nPin)
             Else
-                Throw New Exception("The layer type is not of type polyline.")
+                Throw New Exception("The layer type is not of type pushpin.")
             End If
 
         End Function
@@ -472,7 +472,7 @@ Public Class BingMap
                 Dim newBox As InfoBox = nPin.AddInfoBox("", Description, InfoBoxVisible, ShowOnClickOnly)
                 Return (nPin)
             Else
-                Throw New Exception("The layer type is not of type polyline.")
+                Throw New Exception("The layer type is not of type pushpin.")
             End If
 
         End Function
@@ -797,11 +797,11 @@ Public Class BingMap
                 End If
 
                 ' On Google, a click on the marker named in Pushpin opens this window on the map;
-                ' otherwise a click event is triggered on the window itself.
+                ' otherwise the window opens on that marker as the map loads.
                 If ShowOnClickOnly Then
                     js.AppendFormat(CultureInfo.InvariantCulture, "google.maps.event.addListener({0}, 'click', function() {{{2}.open({1}, {0});}});", Pushpin, RenderTo, ID)
                 Else
-                    js.AppendFormat(CultureInfo.InvariantCulture, "google.maps.event.trigger({0}, 'click');", ID)
+                    js.AppendFormat(CultureInfo.InvariantCulture, "{0}.open({1}, {2});", ID, RenderTo, Pushpin)
                 End If
                 If UseNewLine Then
                     js.AppendLine()
@@ -1018,8 +1018,10 @@ Public Class BingMap
                     End If
                 End If
                 options.AppendFormat(CultureInfo.InvariantCulture, "visible: {0},", Visible.ToString().ToLower())
-                If Len(TypeName) > 0 Then
-                    options.AppendFormat(CultureInfo.InvariantCulture, "typeName: '{0}',", TypeName)
+                ' A pin with a tooltip also takes its ID as a class, by which Render finds its image.
+                Dim sTypeName As String = Trim(TypeName & If(ShowToolTip, " " & ID, ""))
+                If Len(sTypeName) > 0 Then
+                    options.AppendFormat(CultureInfo.InvariantCulture, "typeName: '{0}',", sTypeName)
                 End If
                 options.AppendFormat(CultureInfo.InvariantCulture, "draggable: {0},", Draggable.ToString().ToLower())
                 If Len(Anchor) > 0 Then
@@ -1075,8 +1077,9 @@ Public Class BingMap
                     js.AppendLine()
                 End If
                 If ShowToolTip = True Then
-                    ' Sets the title of img elements under elements whose CSS class equals the pin
-                    ' ID. A full stop is appended, so "Depot" shows as "Depot.".
+                    ' Sets the title of the img under the pin's element, which has the pin ID among
+                    ' its classes. The layer is already on the map, so that element exists. A full
+                    ' stop is appended, so "Depot" shows as "Depot.".
                     js.AppendFormat(CultureInfo.InvariantCulture, "$('.{0}').children('img').attr('title','{1}.');", ID, HttpUtility.JavaScriptStringEncode(ToolTip))
                 End If
                 If UseNewLine Then
@@ -1617,6 +1620,7 @@ Public Class BingMap
                 curID = Layers(i).Pushpins(j).ID.ToLower()
                 If sID.ToLower() = curID Then
                     'The User wants to delete this pushpin
+                    RemoveInfoBoxesOf({Layers(i).Pushpins(j)})
                     Layers(i).Pushpins.RemoveAt(j)
                     'Exit sub since we should only be able to delete one pushpin per ID
                     Exit Sub
@@ -1669,6 +1673,7 @@ Public Class BingMap
             Dim CurID = Layers(i).ID.ToString().ToLower()
             ' Exit For right after RemoveAt keeps the loop from indexing past the shortened list.
             If sID.ToLower() = CurID Then
+                RemoveInfoBoxesOf(Layers(i).Pushpins)
                 Layers.RemoveAt(i)
                 Exit For
             End If
@@ -1681,11 +1686,19 @@ Public Class BingMap
         For i = 0 To Layers.Count - 1
             Dim curDesc = Layers(i).Description.ToString().ToLower()
             If sDescription.ToLower() = curDesc Then
+                RemoveInfoBoxesOf(Layers(i).Pushpins)
                 Layers.RemoveAt(i)
                 Exit For
             End If
         Next
 
+    End Sub
+
+    ''' <summary>
+    ''' Info boxes name their pin's script variable, so the boxes of pins that are taken away go too.
+    ''' </summary>
+    Private Shared Sub RemoveInfoBoxesOf(ByVal pins As System.Collections.Generic.IEnumerable(Of PushPin))
+        InfoBoxes.RemoveAll(Function(box) pins.Any(Function(pin) pin.ID = box.Pushpin))
     End Sub
 
     Public Sub AddLayer(ByVal nLayer As Layer)
@@ -2244,10 +2257,15 @@ Public Class BingMap
             End If
             ' Each layer ID becomes a script variable holding a Microsoft.Maps.EntityCollection,
             ' and it is the prefix of <ID>showLayer and <ID>hideLayer. It must therefore be a
-            ' valid, page-unique JavaScript identifier. The layer's pins, polygons and polylines
-            ' are pushed into it before it is pushed onto map.entities.
+            ' valid, page-unique JavaScript identifier. It is pushed onto map.entities before its
+            ' pins, polygons and polylines are pushed into it, so that each pin is drawn, and its
+            ' tooltip can be set, as it is pushed.
             For Each l As Layer In Layers
-                js.AppendFormat(CultureInfo.InvariantCulture, "var {0} = new Microsoft.Maps.EntityCollection();", l.ID)
+                js.AppendFormat(CultureInfo.InvariantCulture, "var {0} = new Microsoft.Maps.EntityCollection({{visible: {1}}});", l.ID, l.Visible.ToString().ToLower())
+                If UseNewLine Then
+                    js.AppendLine()
+                End If
+                js.AppendFormat(CultureInfo.InvariantCulture, "{0}.entities.push({1});", BingMapVariableName, l.ID)
                 If UseNewLine Then
                     js.AppendLine()
                 End If
@@ -2271,10 +2289,6 @@ Public Class BingMap
                 For Each pl As Polyline In l.Polylines
                     pl.Render(js, l.ID, BingMapVariableName)
                 Next
-                js.AppendFormat(CultureInfo.InvariantCulture, "{0}.entities.push({1});", BingMapVariableName, l.ID)
-                If UseNewLine Then
-                    js.AppendLine()
-                End If
                 js.AppendFormat(CultureInfo.InvariantCulture, "function {0}showLayer()", l.ID)
                 If UseNewLine Then
                     js.AppendLine()
@@ -2331,12 +2345,18 @@ Public Class BingMap
                 End If
             End If
 
-            ' mapClicked and mapViewChanged are declared further down by the Scripts loop.
+            ' mapClicked, addPin and mapViewChanged are declared further down by the Scripts loop.
             ' Function declarations are hoisted, so referring to them here works, but renaming
-            ' either script breaks these handlers.
+            ' any of these scripts breaks its handler.
             js.AppendFormat(CultureInfo.InvariantCulture, "{0}_Click = Microsoft.Maps.Events.addHandler({0}, 'click', mapClicked);", BingMapVariableName)
             If UseNewLine Then
                 js.AppendLine()
+            End If
+            If AddPinAtClickPosition Then
+                js.AppendFormat(CultureInfo.InvariantCulture, "{0}_AddPin = Microsoft.Maps.Events.addHandler({0}, 'click', addPin);", BingMapVariableName)
+                If UseNewLine Then
+                    js.AppendLine()
+                End If
             End If
 
             ' Each end of a pan or zoom stores "lat:lon:zoom" in the LastLocation cookie for 30

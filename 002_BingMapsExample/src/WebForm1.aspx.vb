@@ -93,7 +93,7 @@ Public Class WebForm1
         l1.AddPushpin(p2)
 
 
-        Dim pp3 As New BingMaps.BingMaps.BingMap.PushPin("aPP", -31.64771, 28.75805)
+        Dim pp3 As New BingMaps.BingMaps.BingMap.PushPin("aPP2", -31.64771, 28.75805)
         pp3.IconURL = "images/amber.gif"
         pp3.HoverIconURL = "images/green.gif"
         pp3.AddOnClickInforBox("Project", "Testing custom icon creation and hover icon")

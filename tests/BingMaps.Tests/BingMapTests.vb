@@ -56,9 +56,9 @@ Public Class BingMapTests
 
         Dim js As String = Script(map)
 
-        Assert.Contains("var pins = new Microsoft.Maps.EntityCollection();", js)
+        Assert.Contains("var pins = new Microsoft.Maps.EntityCollection({visible: true});map.entities.push(pins);var a_ppLoc", js)
         Assert.Contains("var pins_bounds = Microsoft.Maps.LocationRect.fromLocations(new Microsoft.Maps.Location(1.5, 2),new Microsoft.Maps.Location(3, 4.25));map.setView({bounds: pins_bounds});", js)
-        Assert.Contains("map.entities.push(pins);function pinsshowLayer(){pins.setOptions({visible:true});}function pinshideLayer(){pins.setOptions({visible:false});}", js)
+        Assert.Contains("map.setView({bounds: pins_bounds});function pinsshowLayer(){pins.setOptions({visible:true});}function pinshideLayer(){pins.setOptions({visible:false});}", js)
         Assert.DoesNotContain("gone", js, StringComparison.OrdinalIgnoreCase)
     End Sub
 
@@ -81,11 +81,12 @@ Public Class BingMapTests
 
         Dim js As String = Script(map)
 
-        Assert.Contains("var labelled_ppLoc = new Microsoft.Maps.Location(1,2);var labelled = new Microsoft.Maps.Pushpin(labelled_ppLoc, {text: 'Depot',textOffset: new Microsoft.Maps.Point(0,10),visible: true,typeName: 'depotStyle',draggable: false,anchor: new Microsoft.Maps.Point(10,10),width: 25,height: 39});pins.push(labelled);", js)
+        Assert.Contains("var labelled_ppLoc = new Microsoft.Maps.Location(1,2);var labelled = new Microsoft.Maps.Pushpin(labelled_ppLoc, {text: 'Depot',textOffset: new Microsoft.Maps.Point(0,10),visible: true,typeName: 'depotStyle labelled',draggable: false,anchor: new Microsoft.Maps.Point(10,10),width: 25,height: 39});pins.push(labelled);", js)
         Assert.Contains("$('.labelled').children('img').attr('title','Main depot.');map.setView({center: labelled_ppLoc, zoom: 11});", js)
         Assert.Contains("{text: 'Styled',textOffset: new Microsoft.Maps.Point(0,10),visible: true,draggable: true,anchor: new Microsoft.Maps.Point(10,10),icon: 'pin.gif',hoverIcon: 'hover.gif',width: 30,height: 40}", js)
         Assert.Contains("var plain = new Microsoft.Maps.Pushpin(plain_ppLoc, {textOffset: new Microsoft.Maps.Point(0,10),visible: true,draggable: false,", js)
         Assert.Contains("var iconic = new Microsoft.Maps.Pushpin(iconic_ppLoc, {textOffset: new Microsoft.Maps.Point(0,10),visible: true,draggable: false,anchor: new Microsoft.Maps.Point(10,10),icon: 'icon.gif',", js)
+        Assert.Contains("visible: true,typeName: 'tipped',", js)
         Assert.Contains("$('.tipped').children('img').attr('title','Tip.');", js)
         Assert.Contains("function plainshowPushpin(){plain.setOptions({visible:true});}function plainhidePushpin(){plain.setOptions({visible:false});}", js)
         Assert.DoesNotContain("removed", js)
@@ -194,11 +195,12 @@ Public Class BingMapTests
     Public Sub ScriptsAreWrittenAsFunctionsOnTheMap()
         Dim map As Bing.BingMap = NewMap()
         map.AddScript("zoomOut", "step", "var z = <map>.getZoom() - step;", "<map>.setView({zoom: z});")
+        map.AddPinAtClickPosition = True
 
         Dim js As String = Script(map)
 
         Assert.Contains("function zoomOut(step){var z = map.getZoom() - step;map.setView({zoom: z});}", js)
-        Assert.Contains("map_Click = Microsoft.Maps.Events.addHandler(map, 'click', mapClicked);", js)
+        Assert.Contains("map_Click = Microsoft.Maps.Events.addHandler(map, 'click', mapClicked);map_AddPin = Microsoft.Maps.Events.addHandler(map, 'click', addPin);", js)
         Assert.Contains("map_ViewChanged = Microsoft.Maps.Events.addHandler(map, 'viewchangeend', mapViewChanged);", js)
         Assert.Contains("function createCookie(name, value, days){if (days){var date = new Date();date.setTime(date.getTime() + (days * 24 * 60 * 60 * 1000));var expires = ""; expires="" + date.toGMTString();}else var expires = """";document.cookie = name + ""="" + value + expires + ""; path=/""}", js)
         Assert.Contains("function readCookie(name){var nameEQ = name + ""="";", js)
@@ -254,7 +256,7 @@ Public Class BingMapTests
         Assert.Contains("var opened = new google.maps.Marker({position: new google.maps.LatLng(47.7,-122.1),map: map,icon: 'icon.png'});", js)
         Assert.Contains("var markers_bounds = new google.maps.LatLngBounds(new google.maps.LatLng(47.6, -122.3),new google.maps.LatLng(47.7, -122.1));map.fitBounds(markers_bounds);", js)
         Assert.Contains("var clicked_Infobox = new google.maps.InfoWindow({content: '\u003cb\u003eClick\u003c/b\u003e'});google.maps.event.addListener(clicked, 'click', function() {clicked_Infobox.open(map, clicked);});", js)
-        Assert.Contains("var opened_Infobox = new google.maps.InfoWindow({content: '\u003cb\u003eOpen\u003c/b\u003e'});google.maps.event.trigger(opened_Infobox, 'click');", js)
+        Assert.Contains("var opened_Infobox = new google.maps.InfoWindow({content: '\u003cb\u003eOpen\u003c/b\u003e'});opened_Infobox.open(map, opened);", js)
         Assert.EndsWith("map.setOptions({mapTypeId: google.maps.MapTypeId.SATELLITE});opened_Infobox.setContent('New \u0027content\u0027');", js)
     End Sub
 
@@ -300,6 +302,10 @@ Public Class BingMapTests
         Assert.Equal("The layer type is not of type pushpin.", Assert.ThrowsAny(Of Exception)(Sub() layer.AddPushpin("p", 1, 2)).Message)
         Assert.Equal("The layer type is not of type pushpin.", Assert.ThrowsAny(Of Exception)(Sub() layer.AddPushpin(New Bing.BingMap.PushPin("p", 1, 2))).Message)
         Assert.Equal("The layer type is not of type polygon.", Assert.ThrowsAny(Of Exception)(Sub() layer.AddPolygon(New Bing.BingMap.Polygon())).Message)
+        For Each addPin As Action In New Action() {Sub() layer.AddPushpin("p", 1, 2, "", "i.gif"), Sub() layer.AddPushpin("p", 1, 2, "", "i.gif", True),
+                                      Sub() layer.AddPushpingWithInfoBox("p", 1, 2, "", "i.gif", ""), Sub() layer.AddPushpingWithToolTip("p", 1, 2, "", "i.gif")}
+            Assert.Equal("The layer type is not of type pushpin.", Assert.ThrowsAny(Of Exception)(addPin).Message)
+        Next
         Dim pins As New Bing.BingMap.Layer("pins", "", Bing.BingMap.LayerType.Pushpin, True, True, 0)
         Assert.Equal("The layer type is not of type polyline.", Assert.ThrowsAny(Of Exception)(Sub() pins.AddPolyline(New Bing.BingMap.Polyline())).Message)
     End Sub
@@ -307,9 +313,9 @@ Public Class BingMapTests
     <Fact>
     Public Sub RemovingTakesOnlyTheFirstMatchAcrossLayers()
         Dim map As Bing.BingMap = NewMap()
-        map.AddLayer("first", "", Bing.BingMap.LayerType.Pushpin, True, 0).AddPushpin("twin", 1, 2)
-        map.AddLayer("second", "", Bing.BingMap.LayerType.Pushpin, True, 0).AddPushpin("Twin", 3, 4)
-        map.AddLayer("third", "same", Bing.BingMap.LayerType.Pushpin, True, 0)
+        map.AddLayer("first", "", Bing.BingMap.LayerType.Pushpin, True, 0).AddPushpin("twin", 1, 2).AddOnClickInforBox("t", "d")
+        map.AddLayer("second", "", Bing.BingMap.LayerType.Pushpin, True, 0).AddPushpin("Twin", 3, 4).AddOnClickInforBox("t", "d")
+        map.AddLayer("third", "same", Bing.BingMap.LayerType.Pushpin, True, 0).AddPushpin("inThird", 5, 6).AddOnHoverInforBox("t", "d")
         map.AddLayer("fourth", "SAME", Bing.BingMap.LayerType.Pushpin, True, 0)
         map.RemovePushpin("TWIN")
         map.RemovePushpin("nothing")
@@ -317,9 +323,11 @@ Public Class BingMapTests
 
         Dim js As String = Script(map)
 
-        Assert.DoesNotContain("var twin =", js)
+        Assert.DoesNotContain("var twin", js)
         Assert.Contains("var Twin_ppLoc = new Microsoft.Maps.Location(3,4);", js)
+        Assert.Contains("var Twin_Infobox = ", js)
         Assert.DoesNotContain("var third =", js)
+        Assert.DoesNotContain("inThird", js)
         Assert.Contains("var fourth =", js)
     End Sub
 
@@ -372,9 +380,14 @@ Public Class BingMapTests
     End Sub
 
     <Fact>
+    Public Sub HiddenLayersRemovedPinsAndClickedPinsWorkInChromium()
+        Assert.Equal("pins:1 box:Still_opens shown:2 clicked:3", Report(Chromium(SiteUrl & "/tests/LayersMap.aspx")))
+    End Sub
+
+    <Fact>
     Public Sub GoogleModeAndAChangedPolygonRunInChromium()
         Dim googleReport As String = Report(Chromium(SiteUrl & "/tests/GoogleMap.aspx"))
-        Assert.Equal("zoom:9 window:Second,_changed saved:9(47.650000000000006,-122.19999999999999)", googleReport)
+        Assert.Equal("zoom:9 open:First window:First|Second,_changed saved:9(47.650000000000006,-122.19999999999999)", googleReport)
 
         Dim color As String = Chromium(SiteUrl & "/tests/ColorMap.aspx")
         Assert.Contains("<polygon class=""MapPolygon""", color)

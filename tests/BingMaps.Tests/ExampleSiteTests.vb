@@ -11,10 +11,10 @@ Public Class ExampleSiteTests
         Assert.Contains("<script src=""http://ecn.dev.virtualearth.net/mapcontrol/mapcontrol.ashx?v=7.0""", html)
         Assert.Contains("Microsoft.Maps.loadModule('Microsoft.Maps.Themes.BingTheme', { callback: function(){", html)
         Assert.Contains("mapTypeId: Microsoft.Maps.MapTypeId.road", html)
-        For Each pin As String In {"UW02", "UW03", "UW04", "FW01", "FW02", "FW03", "aPP", "ppC", "aBB"}
+        For Each pin As String In {"UW02", "UW03", "UW04", "FW01", "FW02", "FW03", "aPP", "ppC", "aBB", "aPP2"}
             Assert.Contains("var " & pin & " = new Microsoft.Maps.Pushpin(" & pin & "_ppLoc, {", html)
         Next
-        Assert.Contains("typeName: 'pushpinStyle'", html)
+        Assert.Contains("typeName: 'pushpinStyle ppC'", html)
         Assert.Contains("icon: 'images/amber.gif',hoverIcon: 'images/green.gif'", html)
         Assert.Contains("{strokeColor: new Microsoft.Maps.Color(255,255,0,0),strokeDashArray: '3 2 1 0',visible: true,strokeThickness: 3}", html)
         Assert.Contains("map.setView({bounds: lLayer_bounds});", html)
@@ -37,8 +37,11 @@ Public Class ExampleSiteTests
         Assert.Contains("class=""MapPolygon""", dom)
         ' The route line fits the view, after the centring on ppC.
         Assert.Contains("data-zoom=""9""", dom)
-        ' The click and hover handlers of the info boxes are on their pins.
-        Assert.Contains("class=""MapPushpinBase"" data-events=""click""", dom)
+        ' The click and hover handlers of the info boxes are on their own pins, and the tooltips on
+        ' their images.
+        Assert.Matches("class=""aPP"" data-events=""click""[^>]*><img [^>]*title=""Click the pushpin to see the details..""", dom)
+        Assert.Matches("class=""aPP2"" data-events=""click""[^>]*><img src=""images/amber.gif""[^>]* title=""Click the pushpin", dom)
+        Assert.Matches("class=""pushpinStyle ppC""[^>]*><img [^>]*title=""Upgrading of Thornhill station.""", dom)
         Assert.Contains("class=""MapPushpinBase"" data-events=""mouseover mouseout""", dom)
     End Sub
 

@@ -16,7 +16,7 @@ Public MustInherit Class TestPage
     End Sub
 End Class
 
-''' <summary>The BingMap control in Google mode: markers in a fitted layer, click info windows.</summary>
+''' <summary>The BingMap control in Google mode: markers in a fitted layer, a window open at load and one on click.</summary>
 Public Class GoogleMapPage
     Inherits TestPage
 
@@ -27,14 +27,15 @@ Public Class GoogleMapPage
         map.AddMapType(Bing.BingMap.MapTypeEnum.Satellite)
         Dim layer As Bing.BingMap.Layer = map.AddLayer("markers", "", Bing.BingMap.LayerType.Pushpin, True, 0)
         layer.SetToBounds = True
-        layer.AddPushpin("first", 47.6, -122.3).AddInfoBox("<b>First</b>", False, True)
+        layer.AddPushpin("first", 47.6, -122.3).AddInfoBox("<b>First</b>", True, False)
         layer.AddPushpin("second", 47.7, -122.1).AddInfoBox("<b>Second</b>", False, True)
         map.SetInfoBoxContent("second", "<b>Second, changed</b>")
         map.SetOption(Bing.BingMap.OptionTypesEnum.Zoom, "9")
         Form.Controls.Add(map)
-        AfterLoad("report.push('zoom:' + map.getZoom());" &
+        AfterLoad("var windows = function () { return Array.prototype.map.call(document.querySelectorAll('.gm-infowindow'), function (w) { return w.textContent.replace(/ /g, '_'); }).join('|'); };" &
+                  "report.push('zoom:' + map.getZoom()); report.push('open:' + windows());" &
                   "document.querySelectorAll('.gm-marker')[1].click();" &
-                  "report.push('window:' + document.querySelector('.gm-infowindow').textContent.replace(/ /g, '_'));" &
+                  "report.push('window:' + windows());" &
                   "SaveZoom(); SaveCenter();" &
                   "report.push('saved:' + document.getElementById('zoomLevel').value + document.getElementById('centerLocation').value.replace(/ /g, ''));")
     End Sub
@@ -55,6 +56,32 @@ Public Class ColorMapPage
         map.PolygonChangeColor("area1", Color.Green, Color.Black)
         map.SetOption(Bing.BingMap.OptionTypesEnum.Zoom, "4")
         Form.Controls.Add(map)
+    End Sub
+End Class
+
+''' <summary>
+''' The BingMap control on Bing: a hidden layer, a pin and a layer removed with their info boxes, a
+''' pin whose click box stays, and a pin added where the map is clicked.
+''' </summary>
+Public Class LayersMapPage
+    Inherits TestPage
+
+    Private Sub Page_Load(sender As Object, e As EventArgs) Handles Me.Load
+        Bing.BingMap.UseGoogle = False
+        Dim map As New Bing.BingMap With {.MapType = Bing.BingMap.MapTypeEnum.Road, .Zoom = 6, .AddPinAtClickPosition = True}
+        map.AddLayer("hidden", "", Bing.BingMap.LayerType.Pushpin, True, 0, False).AddPushpin("inHidden", 0, 0)
+        Dim pins As Bing.BingMap.Layer = map.AddLayer("pins", "", Bing.BingMap.LayerType.Pushpin, True, 0)
+        pins.AddPushpin("kept", 1, 1).AddOnClickInforBox("Kept", "Still opens")
+        pins.AddPushpin("removed", 2, 2).AddOnClickInforBox("Removed", "Gone")
+        map.AddLayer("gone", "", Bing.BingMap.LayerType.Pushpin, True, 0).AddPushpin("inGone", 3, 3).AddOnHoverInforBox("Gone", "Gone")
+        map.RemovePushpin("removed")
+        map.RemoveLayer("gone")
+        Form.Controls.Add(map)
+        AfterLoad("var count = function () { return document.querySelectorAll('[data-entity=pushpin]').length; };" &
+                  "report.push('pins:' + count());" &
+                  "document.querySelector('[data-events=click]').click(); report.push('box:' + document.querySelector('.Infobox').textContent.replace(/ /g, '_'));" &
+                  "hiddenshowLayer(); report.push('shown:' + count());" &
+                  "document.querySelector('.MapView').dispatchEvent(new MouseEvent('click', {bubbles: true, clientX: 100, clientY: 100})); report.push('clicked:' + count());")
     End Sub
 End Class
 
