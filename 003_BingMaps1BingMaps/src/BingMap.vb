@@ -291,7 +291,7 @@ Public Class BingMap
 
     Public Function GetOptions() As String
         'MapTypeId: Microsoft.Maps.MapTypeId.road, showScaleBar: false, animate: false, zoom: 15, 
-        'center: new Microsoft.Maps.Location(45.50, -122.50), LabelOverlay: Microsoft.Maps.LabelOverlay.hidden,
+        'center: new Microsoft.Maps.Location(45.50, -122.50), labelOverlay: Microsoft.Maps.LabelOverlay.hidden,
 
         Dim sReturn As New StringBuilder()
         sReturn.AppendFormat(CultureInfo.InvariantCulture, "credentials: ""{0}"",", BingMapKey)
@@ -323,7 +323,7 @@ Public Class BingMap
         ' This option is written only when labels are turned off. Otherwise it is left out and
         ' the map's default applies.
         If LabelOverlayOff = True Then
-            sReturn.AppendFormat(CultureInfo.InvariantCulture, "LabelOverlay: Microsoft.Maps.LabelOverlay.hidden,")
+            sReturn.AppendFormat(CultureInfo.InvariantCulture, "labelOverlay: Microsoft.Maps.LabelOverlay.hidden,")
         End If
 
         ' Each option above ends in a comma, and only the single trailing one is removed so
@@ -420,10 +420,9 @@ Public Class BingMap
         MyBase.OnLoad(e)
     End Sub
 
-    ''' <summary>
-    ''' Runs before Render (from OnPreRender) and from any method that writes the map's name early.
-    ''' </summary>
-    Private Sub SetBingMapVariableName()
+    Protected Overrides Sub OnPreRender(ByVal e As EventArgs)
+        MyBase.OnPreRender(e)
+
         ' The variable name is fixed once, here before Render, because every generated
         ' statement refers to it. With UseClientID the name becomes map_ plus the client id,
         ' e.g. a client id of Main_Map gives map_Main_Map, so several maps on one page do not
@@ -435,11 +434,6 @@ Public Class BingMap
                 BingMapVariableName = BingMapRootName
             End If
         End If
-    End Sub
-
-    Protected Overrides Sub OnPreRender(ByVal e As EventArgs)
-        MyBase.OnPreRender(e)
-        SetBingMapVariableName()
 
         ' Embedded scripts are looked up in this type's assembly, so these names must match
         ' the embedded resource names.
@@ -907,13 +901,13 @@ Public Class BingMap
     ''' <remarks></remarks>
     Public Sub PushPinShowOnClick(ppParent As String, sID As String)
         Dim sEventString As New StringBuilder
-        SetBingMapVariableName()
 
         sEventString.AppendFormat(CultureInfo.InvariantCulture, "Microsoft.Maps.Events.addHandler({0}, 'click', function () {{ {1}.setOptions({{ visible:true }}); }});", ppParent, sID)
         If UseNewLine Then
             sEventString.AppendLine()
         End If ' Running on the same line tests spacing. If there is no spacing, errors are thrown spuriously.
-        sEventString.AppendFormat(CultureInfo.InvariantCulture, "Microsoft.Maps.Events.addHandler({0}, 'viewchange', function () {{ {1}.setOptions({{ visible:false }}); }});", BingMapVariableName, sID)
+        ' <map> stands for the map's variable name, which is known only once the map is on the page.
+        sEventString.AppendFormat(CultureInfo.InvariantCulture, "Microsoft.Maps.Events.addHandler(<map>, 'viewchange', function () {{ {0}.setOptions({{ visible:false }}); }});", sID)
         If UseNewLine Then
             sEventString.AppendLine()
         End If ' Running on the same line tests spacing. If there is no spacing, errors are thrown spuriously.
@@ -1068,6 +1062,12 @@ Public Class BingMap
                 If UseNewLine Then
                     js.AppendLine()
                 End If
+                ' On the map before its pins, so that each pin is drawn, and its tooltip can be
+                ' set, as it is pushed.
+                js.AppendFormat(CultureInfo.InvariantCulture, "{0}.entities.push({1}_polygonWithPins);", BingMapVariableName, pG.ID)
+                If UseNewLine Then
+                    js.AppendLine()
+                End If
                 js.AppendFormat(CultureInfo.InvariantCulture, "{0}_polygonWithPins.push({0});", pG.ID)
                 If UseNewLine Then
                     js.AppendLine()
@@ -1102,14 +1102,12 @@ Public Class BingMap
                             js.AppendLine()
                         End If
 
-                        js.AppendFormat(CultureInfo.InvariantCulture, "$('.{0}_pushpin{1}').children().attr('title','{2}.');", pG.ID, iStep.ToString, HttpUtility.JavaScriptStringEncode(pP.Text))
+                        ' The pin's class is its ID (its typeName); a pin without an ID has none.
+                        If Len(pP.ID) > 0 Then
+                            js.AppendFormat(CultureInfo.InvariantCulture, "$('.{0}').children().attr('title','{1}.');", pP.ID, HttpUtility.JavaScriptStringEncode(pP.Text))
+                        End If
                         iStep += 1
                     Next
-                End If
-
-                js.AppendFormat(CultureInfo.InvariantCulture, "{0}.entities.push({1}_polygonWithPins);", BingMapVariableName, pG.ID)
-                If UseNewLine Then
-                    js.AppendLine()
                 End If
             Else
                 js.AppendFormat(CultureInfo.InvariantCulture, "{0}.entities.push({1});", BingMapVariableName, pG.ID)
@@ -1161,20 +1159,17 @@ Public Class BingMap
         Next
 
         If AddPinAtClickPosition Then
-            js.AppendFormat(CultureInfo.InvariantCulture, "{0}_AddOnClickAttach = Microsoft.Maps.Events.addHandler({0}, 'click', addPin);", BingMapVariableName)
-            If UseNewLine Then
-                js.AppendLine()
-            End If
             js.AppendFormat(CultureInfo.InvariantCulture, "{0}_AddOnClick = Microsoft.Maps.Events.addHandler({0}, 'click', addPin);", BingMapVariableName)
             If UseNewLine Then
                 js.AppendLine()
             End If
         End If
 
-        ' Events are written last and verbatim, so each must be a complete statement. They may
-        ' refer to any map, pin, polygon or infobox variable declared above.
+        ' Events are written last and verbatim, but for <map>, which becomes the map's variable
+        ' name, so each must be a complete statement. They may refer to any map, pin, polygon or
+        ' infobox variable declared above.
         For Each sEvent As MapEvent In _Events
-            js.Append(sEvent.CompleteEvent)
+            js.Append(sEvent.CompleteEvent.Replace("<map>", BingMapVariableName))
             If UseNewLine Then
                 js.AppendLine()
             End If

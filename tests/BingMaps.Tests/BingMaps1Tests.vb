@@ -26,7 +26,7 @@ Public Class BingMaps1Tests
         Assert.Equal(2, Regex.Matches(html, "<script src=""WebResource.axd\?d=").Count)
         Assert.Contains("<script src=""http://ecn.dev.virtualearth.net/mapcontrol/mapcontrol.ashx?v=7.0""", html)
         Assert.Contains("<script src=""http://ajax.aspnetcdn.com/ajax/jQuery/jquery-1.6.2.min.js""", html)
-        Assert.Contains("Microsoft.Maps.moduleLoaded('addPin');var map_Main_mapOptions = {credentials: ""KEY"",mapTypeId: Microsoft.Maps.MapTypeId.aerial,zoom: 9,center: new Microsoft.Maps.Location(45.25, -122.75),showScaleBar: false,padding: 1,enableClickableLogo: false,enableSearchLogo: false,showDashboard: true,showMapTypeSelector: true,disablePanning: true,disableZooming: false,showBreadcrumb: false,disableBirdseye: false,animate: true,LabelOverlay: Microsoft.Maps.LabelOverlay.hidden};", html)
+        Assert.Contains("Microsoft.Maps.moduleLoaded('addPin');var map_Main_mapOptions = {credentials: ""KEY"",mapTypeId: Microsoft.Maps.MapTypeId.aerial,zoom: 9,center: new Microsoft.Maps.Location(45.25, -122.75),showScaleBar: false,padding: 1,enableClickableLogo: false,enableSearchLogo: false,showDashboard: true,showMapTypeSelector: true,disablePanning: true,disableZooming: false,showBreadcrumb: false,disableBirdseye: false,animate: true,labelOverlay: Microsoft.Maps.LabelOverlay.hidden};", html)
         Assert.Contains("var map_Main = new Microsoft.Maps.Map(document.getElementById(""mapDiv""), map_Main_mapOptions);", html)
     End Sub
 
@@ -95,6 +95,22 @@ Public Class BingMaps1Tests
     End Sub
 
     <Fact>
+    Public Sub MapsWithoutAnIdTakeTheirNamesOnThePage()
+        Dim maps As Bing1.BingMap() = {New Bing1.BingMap With {.UseClientID = True, .ContainerID = "one"}, New Bing1.BingMap With {.UseClientID = True, .ContainerID = "two"}}
+        For Each map As Bing1.BingMap In maps
+            map.PushPinShowOnClick("Pin", "Pin_Infobox")
+        Next
+
+        Dim html As String = RenderPage(maps)
+
+        Assert.NotEqual(maps(0).BingMapVariableName, maps(1).BingMapVariableName)
+        For Each map As Bing1.BingMap In maps
+            Assert.Equal("map_" & map.ClientID, map.BingMapVariableName)
+            Assert.Contains("Microsoft.Maps.Events.addHandler(" & map.BingMapVariableName & ", 'viewchange', function () { Pin_Infobox.setOptions({ visible:false }); });", html)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub EventsComeLastAndAClickCanAddAPin()
         Dim map As Bing1.BingMap = NewMap()
         map.AddEvent("Microsoft.Maps.Events.addHandler(map, 'dblclick', zoomIn);")
@@ -149,24 +165,26 @@ Public Class BingMaps1Tests
         Dim own As New Bing1.BingMap.Polygon With {.ID = "Own", .FillColor = "1, 2, 3, 4", .StrokeColor = "1, 2, 3, 4"}
         own.AddPoint(5, 6)
         own.AddPushpin(New Bing1.BingMap.PushPin("x", 7, 8, "Inside"))
+        own.AddPushpin(9, 10)
         map.AddPolygon(same)
         map.AddPolygon(own)
 
         Dim html As String = RenderPage(map)
 
-        Assert.Contains("var Same_polygonWithPins = new Microsoft.Maps.EntityCollection();Same_polygonWithPins.push(Same);" &
+        Assert.Contains("var Same_polygonWithPins = new Microsoft.Maps.EntityCollection();map.entities.push(Same_polygonWithPins);Same_polygonWithPins.push(Same);" &
                         "var Same_ppOffset1 = new Microsoft.Maps.Point(-6, 28);var Same_ppLoc1 = new Microsoft.Maps.Location(1,2);var Same_pushpin1 = new Microsoft.Maps.Pushpin(Same_ppLoc1, {});Same_polygonWithPins.push(Same_pushpin1);" &
-                        "var Same_ppOffset2 = new Microsoft.Maps.Point(-6, 28);var Same_ppLoc2 = new Microsoft.Maps.Location(3,4);var Same_pushpin2 = new Microsoft.Maps.Pushpin(Same_ppLoc2, {});Same_polygonWithPins.push(Same_pushpin2);" &
-                        "map.entities.push(Same_polygonWithPins);", html)
+                        "var Same_ppOffset2 = new Microsoft.Maps.Point(-6, 28);var Same_ppLoc2 = new Microsoft.Maps.Location(3,4);var Same_pushpin2 = new Microsoft.Maps.Pushpin(Same_ppLoc2, {});Same_polygonWithPins.push(Same_pushpin2);var Own_vertices", html)
         Assert.Contains("var Own_ppOffset1 = new Microsoft.Maps.Point(0, 5);var Own_ppLoc1 = new Microsoft.Maps.Location(7,8);var Own_pushpin1 = new Microsoft.Maps.Pushpin(Own_ppLoc1, {visible: true,width: 32,height: 32,typeName: 'x',draggable: false,htmlContent: """"});" &
-                        "Own_polygonWithPins.push(Own_pushpin1);$('.Own_pushpin1').children().attr('title','Inside.');map.entities.push(Own_polygonWithPins);", html)
+                        "Own_polygonWithPins.push(Own_pushpin1);$('.x').children().attr('title','Inside.');", html)
+        Assert.Contains("Own_polygonWithPins.push(Own_pushpin2);", html)
+        Assert.DoesNotContain("$('.')", html)
     End Sub
 
     <Fact>
     Public Sub ReadmeExampleRunsInChromium()
         Dim dom As String = Chromium(SiteUrl & "/tests/Map1.aspx")
 
-        Assert.Equal("title:Sample_Location. click:1 viewchange:0 hover:1 out:0 added:true", Report(dom))
+        Assert.Equal("title:Sample_Location. areaPin:Inside_the_area. click:1 viewchange:0 hover:1 out:0 added:1", Report(dom))
         Assert.Contains("data-center=""45.60000,-122.50000""", dom)
         Assert.Contains("<polygon class=""MapPolygon"" points=", dom)
         Assert.Contains("fill=""rgba(200,0,0,1)"" stroke=""rgba(0,0,0,1)""", dom)

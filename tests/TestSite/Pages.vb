@@ -86,7 +86,8 @@ Public Class LayersMapPage
 End Class
 
 ''' <summary>
-''' The BingMaps1 control as the README's example builds it, with a colour change on its polygon.
+''' The BingMaps1 control as the README's example builds it, with a pin on its polygon and a
+''' colour change.
 ''' </summary>
 Public Class Map1Page
     Inherits TestPage
@@ -123,6 +124,7 @@ Public Class Map1Page
         area.AddPoint(45.5, -122.3)
         area.AddPoint(45.7, -122.7)
         area.AddPoint(45.7, -122.3)
+        area.AddPushpin(New Bing1.BingMap.PushPin("AreaPin", 45.6, -122.4, "Inside the area"))
         BMap.AddPolygon(area)
         BMap.AddPinAtClickPosition = True
         form1.Controls.Add(BMap)
@@ -131,13 +133,14 @@ Public Class Map1Page
         AfterLoad("var pin = function (id) { return document.querySelector('.' + id); };" &
                   "var boxes = function () { return document.querySelectorAll('.Infobox').length; };" &
                   "report.push('title:' + pin('Pin1').firstChild.title.replace(/ /g, '_'));" &
+                  "report.push('areaPin:' + pin('AreaPin').firstChild.title.replace(/ /g, '_'));" &
                   "pin('Pin1').dispatchEvent(new MouseEvent('click')); report.push('click:' + boxes());" &
                   "map_BMap.setView({zoom: 8}); report.push('viewchange:' + boxes());" &
                   "pin('Pin2').dispatchEvent(new MouseEvent('mouseover')); report.push('hover:' + boxes());" &
                   "pin('Pin2').dispatchEvent(new MouseEvent('mouseout')); report.push('out:' + boxes());" &
                   "var pins = document.querySelectorAll('[data-entity=pushpin]').length;" &
                   "document.getElementById('mapDiv').firstChild.dispatchEvent(new MouseEvent('click', {bubbles: true, clientX: 100, clientY: 100}));" &
-                  "report.push('added:' + (document.querySelectorAll('[data-entity=pushpin]').length > pins));")
+                  "report.push('added:' + (document.querySelectorAll('[data-entity=pushpin]').length - pins));")
     End Sub
 
     Protected WithEvents form1 As HtmlControls.HtmlForm
