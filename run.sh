@@ -46,7 +46,7 @@ serve() {
     local apps=/:$SITE/
     [ "${1:-}" = tests ] && apps=$apps,/tests:$ROOT/tests/TestSite/
     mono_config
-    sed -e "s|@RUN@|$RUN|g; s|@ROOT@|$ROOT|g; s|@SITE@|$SITE|g; s|@PORT@|$PORT|g; s|@FCGI@|$FCGI|g" stubs/nginx.conf > "$RUN/nginx.conf"
+    sed -e "s|@RUN@|$RUN|g; s|@ROOT@|$ROOT|g; s|@SITE@|$SITE|g; s|@PORT@|$PORT|g; s|@FCGI@|$FCGI|g; s|@USER@|$(id -un)|g" stubs/nginx.conf > "$RUN/nginx.conf"
     fastcgi-mono-server4 /applications="$apps" /socket=tcp:127.0.0.1:$FCGI > "$RUN/fastcgi.log" 2>&1 &
     echo $! > "$RUN/fastcgi.pid"
     nginx -c "$RUN/nginx.conf" -g 'daemon off;' &
