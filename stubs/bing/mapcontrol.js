@@ -172,7 +172,8 @@ Microsoft.Maps = (function () {
         else if (e.getVisible()) {
           var el = e._el || (e._el = map['_create_' + e._type](e));
           map['_draw_' + e._type](e, el);
-          (el.namespaceURI === SVG ? map._svg : view).appendChild(el);
+          var parent = el.namespaceURI === SVG ? map._svg : view;
+          if (el.parentNode !== parent) parent.appendChild(el);
           used.push(el);
         }
       }
