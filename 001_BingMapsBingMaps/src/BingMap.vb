@@ -1360,10 +1360,21 @@ Public Class BingMap
 
 #Region "Global Properites"
     ''' <summary>
-    ''' Shared, and a new list is assigned by every BingMap constructor. Boxes from all pins collect
-    ''' here and are rendered after all layers.
+    ''' The list of the map that this thread built last: every BingMap constructor starts a new one,
+    ''' which that map keeps and renders after all layers. Pins add their boxes here, so each
+    ''' request's pins reach the map that it built, and a map keeps its boxes when others are built.
     ''' </summary>
     Public Shared Property InfoBoxes As System.Collections.Generic.List(Of InfoBox)
+        Get
+            If _threadInfoBoxes Is Nothing Then _threadInfoBoxes = New System.Collections.Generic.List(Of InfoBox)
+            Return _threadInfoBoxes
+        End Get
+        Set(value As System.Collections.Generic.List(Of InfoBox))
+            _threadInfoBoxes = value
+        End Set
+    End Property
+    <ThreadStatic> Private Shared _threadInfoBoxes As System.Collections.Generic.List(Of InfoBox)
+    Private _infoBoxes As System.Collections.Generic.List(Of InfoBox)
     Public Property CustomizeOverlays As Boolean = False
     Public Property DisableKeyboardInput As Boolean = False
     Public Property ShowTraffic As Boolean = False
@@ -1536,7 +1547,7 @@ Public Class BingMap
         nBox.Lat = Lat
         nBox.Lng = Lng
         nBox.Pushpin = sID
-        InfoBoxes.Add(nBox)
+        _infoBoxes.Add(nBox)
         Return (nBox)
     End Function
 
@@ -1551,7 +1562,7 @@ Public Class BingMap
         nBox.Pushpin = oPin.ID
         ' ShowOnClickOnly follows the pin's ShowInfoBoxOnClick, which is True by default.
         nBox.ShowOnClickOnly = oPin.ShowInfoBoxOnClick
-        InfoBoxes.Add(nBox)
+        _infoBoxes.Add(nBox)
         Return (nBox)
     End Function
 
@@ -1561,7 +1572,7 @@ Public Class BingMap
         If Len(nBox.ID) = 0 Then
             nBox.ID = nBox.Pushpin & "_Infobox"
         End If
-        InfoBoxes.Add(nBox)
+        _infoBoxes.Add(nBox)
     End Sub
 
     ''' <summary>
@@ -1697,8 +1708,8 @@ Public Class BingMap
     ''' <summary>
     ''' Info boxes name their pin's script variable, so the boxes of pins that are taken away go too.
     ''' </summary>
-    Private Shared Sub RemoveInfoBoxesOf(ByVal pins As System.Collections.Generic.IEnumerable(Of PushPin))
-        InfoBoxes.RemoveAll(Function(box) pins.Any(Function(pin) pin.ID = box.Pushpin))
+    Private Sub RemoveInfoBoxesOf(ByVal pins As System.Collections.Generic.IEnumerable(Of PushPin))
+        _infoBoxes.RemoveAll(Function(box) pins.Any(Function(pin) pin.ID = box.Pushpin))
     End Sub
 
     Public Sub AddLayer(ByVal nLayer As Layer)
@@ -1941,7 +1952,8 @@ Public Class BingMap
     Public Sub New()
         js = New StringBuilder
         Layers = New System.Collections.Generic.List(Of Layer)
-        InfoBoxes = New System.Collections.Generic.List(Of InfoBox)
+        _infoBoxes = New System.Collections.Generic.List(Of InfoBox)
+        InfoBoxes = _infoBoxes
         Scripts = New System.Collections.Generic.List(Of Script)
         VisibleMapTypeIds = New System.Collections.Generic.List(Of String)
         MapOptions = New System.Collections.Generic.List(Of MapOption)
@@ -2180,7 +2192,7 @@ Public Class BingMap
             Next
             ' Runs after all markers because a click-only window attaches its listener to the
             ' marker variable named in Pushpin.
-            For Each nBox As InfoBox In InfoBoxes
+            For Each nBox As InfoBox In _infoBoxes
                 nBox.Render(js, BingMapVariableName)
             Next
             For Each op As MapOption In MapOptions
@@ -2329,7 +2341,7 @@ Public Class BingMap
             If UseNewLine Then
                 js.AppendLine()
             End If
-            For Each nBox As InfoBox In InfoBoxes
+            For Each nBox As InfoBox In _infoBoxes
                 nBox.Render(js, BingMapVariableName)
             Next
             js.AppendFormat(CultureInfo.InvariantCulture, "{0}.entities.push({0}_InforBoxes);", BingMapVariableName)

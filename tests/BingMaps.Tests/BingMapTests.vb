@@ -175,6 +175,23 @@ Public Class BingMapTests
     End Sub
 
     <Fact>
+    Public Sub EachMapRendersTheInfoBoxesOfItsOwnPins()
+        Dim map As Bing.BingMap = NewMap()
+        Dim pin As Bing.BingMap.PushPin = map.AddLayer("pins", "", Bing.BingMap.LayerType.Pushpin, True, 0).AddPushpin("mine", 1, 2)
+        Dim otherRequest As New Threading.Thread(Sub() NewMap().AddLayer("pins", "", Bing.BingMap.LayerType.Pushpin, True, 0).AddPushpin("theirs", 3, 4).AddOnClickInforBox("t", "d"))
+        otherRequest.Start()
+        otherRequest.Join()
+        pin.AddOnClickInforBox("t", "d")
+        NewMap().AddLayer("pins", "", Bing.BingMap.LayerType.Pushpin, True, 0).AddPushpin("next", 5, 6).AddOnClickInforBox("t", "d")
+
+        Dim js As String = Script(map)
+
+        Assert.Contains("var mine_Infobox = ", js)
+        Assert.DoesNotContain("theirs", js)
+        Assert.DoesNotContain("var next", js)
+    End Sub
+
+    <Fact>
     Public Sub ViewIsSetLastAndOptionsAfterIt()
         Dim map As Bing.BingMap = NewMap()
         map.SetPoint(New Bing.BingMap.Point(1, 2))
