@@ -9,12 +9,13 @@ ROOT=$PWD
 RUN=$ROOT/.run
 PORT=${BINGMAPS_PORT:-8080}
 FCGI=${BINGMAPS_FCGI_PORT:-9123}
+TLS=${BINGMAPS_TLS_PORT:-8443}
 SITE=$ROOT/002_BingMapsExample/src
-export MONO_IOMAP=all ODBCSYSINI=$RUN/odbc BINGMAPS_URL=http://127.0.0.1:$PORT
+export MONO_IOMAP=all ODBCSYSINI=$RUN/odbc BINGMAPS_URL=http://127.0.0.1:$PORT BINGMAPS_TLS_PORT=$TLS
 
 install() {
     local need=() p
-    for p in mono-devel mono-fastcgi-server4 nginx-light chromium unixodbc-dev libodbc2 gcc curl; do
+    for p in mono-devel mono-fastcgi-server4 nginx-light chromium unixodbc-dev libodbc2 gcc curl openssl; do
         dpkg -s "$p" >/dev/null 2>&1 || need+=("$p")
     done
     if [ ${#need[@]} -gt 0 ]; then
@@ -46,7 +47,9 @@ serve() {
     local apps=/:$SITE/
     [ "${1:-}" = tests ] && apps=$apps,/tests:$ROOT/tests/TestSite/
     mono_config
-    sed -e "s|@RUN@|$RUN|g; s|@ROOT@|$ROOT|g; s|@SITE@|$SITE|g; s|@PORT@|$PORT|g; s|@FCGI@|$FCGI|g; s|@USER@|$(id -un)|g" stubs/nginx.conf > "$RUN/nginx.conf"
+    [ -f "$RUN/stand-ins.crt" ] || openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=BingMaps stand-ins" \
+        -keyout "$RUN/stand-ins.key" -out "$RUN/stand-ins.crt" 2>/dev/null
+    sed -e "s|@RUN@|$RUN|g; s|@ROOT@|$ROOT|g; s|@SITE@|$SITE|g; s|@PORT@|$PORT|g; s|@TLS@|$TLS|g; s|@FCGI@|$FCGI|g; s|@USER@|$(id -un)|g" stubs/nginx.conf > "$RUN/nginx.conf"
     fastcgi-mono-server4 /applications="$apps" /socket=tcp:127.0.0.1:$FCGI > "$RUN/fastcgi.log" 2>&1 &
     echo $! > "$RUN/fastcgi.pid"
     nginx -c "$RUN/nginx.conf" -g 'daemon off;' &

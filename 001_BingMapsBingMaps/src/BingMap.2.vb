@@ -19,8 +19,8 @@ Public Class BingMap
     Const ContainerId As String = "mapDiv"
     Const DefaultContainerTag As String = "div"
     Const BingMapRootName As String = "map"
-    Const BingMapControlHref As String = "http://ecn.dev.virtualearth.net/mapcontrol/mapcontrol.ashx?v={0}"
-    Const JQuery As String = "http://ajax.aspnetcdn.com/ajax/jQuery/jquery-1.6.2.min.js"
+    Const BingMapControlHref As String = "https://ecn.dev.virtualearth.net/mapcontrol/mapcontrol.ashx?v={0}"
+    Const JQuery As String = "https://ajax.aspnetcdn.com/ajax/jQuery/jquery-1.6.2.min.js"
 
     Dim js As StringBuilder
     Dim Layers As List(Of Layer)

@@ -32,8 +32,8 @@ Public Class BingMap
     ''' Changing this constant alone leaves that pointing at the old name.
     ''' </summary>
     Private Const BingMapVariableName As String = "map"
-    Private Const BingMapControlHref As String = "http://ecn.dev.virtualearth.net/mapcontrol/mapcontrol.ashx?v={0}"
-    Private Const GoogleMapControlHref As String = "http://maps.google.com/maps/api/js?sensor=false"
+    Private Const BingMapControlHref As String = "https://ecn.dev.virtualearth.net/mapcontrol/mapcontrol.ashx?v={0}"
+    Private Const GoogleMapControlHref As String = "https://maps.google.com/maps/api/js?sensor=false"
     Private js As StringBuilder
 #End Region
 

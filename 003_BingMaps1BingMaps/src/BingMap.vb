@@ -56,8 +56,8 @@ Public Class BingMap
     Dim _width As String = "500px"
     Dim _height As String = "500px"
 
-    Private Const BingMapControlHref = "http://ecn.dev.virtualearth.net/mapcontrol/mapcontrol.ashx?v={0}"
-    Private Const JQuery As String = "http://ajax.aspnetcdn.com/ajax/jQuery/jquery-1.6.2.min.js"
+    Private Const BingMapControlHref = "https://ecn.dev.virtualearth.net/mapcontrol/mapcontrol.ashx?v={0}"
+    Private Const JQuery As String = "https://ajax.aspnetcdn.com/ajax/jQuery/jquery-1.6.2.min.js"
 
     Dim _mapType As MapTypeIDEnum = MapTypeIDEnum.Road
     Dim _zoom As Integer = 7

@@ -32,7 +32,7 @@ Public Class BingMapTests
         Assert.Contains("<div id=""mapDiv"" style=""width:100%;height:100%;position:absolute;"">", html)
         Assert.Matches("<head>[^/]*<link type=""text/css"" rel=""stylesheet"" media=""all"" href=""BingMaps.css"" />", html)
         Assert.Equal(4, Regex.Matches(html, "<script src=""WebResource.axd\?d=").Count)
-        Assert.Contains("<script src=""http://ecn.dev.virtualearth.net/mapcontrol/mapcontrol.ashx?v=7.0""", html)
+        Assert.Contains("<script src=""https://ecn.dev.virtualearth.net/mapcontrol/mapcontrol.ashx?v=7.0""", html)
         Assert.Contains(map.Result, html)
         Assert.StartsWith("Microsoft.Maps.loadModule('Microsoft.Maps.Themes.BingTheme', { callback: function(){Microsoft.Maps.loadModule('Microsoft.Maps.Traffic', { callback: function() { trafficLayer = new Microsoft.Maps.Traffic.TrafficLayer(map); trafficLayer.show();}});", map.Result)
         Assert.Contains("var map_mapOptions = {credentials: ""KEY"",mapTypeId: Microsoft.Maps.MapTypeId.hybrid,zoom: 7,center: new Microsoft.Maps.Location(47.5, -122.25),", map.Result)
@@ -262,7 +262,7 @@ Public Class BingMapTests
         Dim html As String = RenderPage(map)
         Dim js As String = map.Result
 
-        Assert.Contains("<script src=""http://maps.google.com/maps/api/js?sensor=false""", html)
+        Assert.Contains("<script src=""https://maps.google.com/maps/api/js?sensor=false""", html)
         Assert.Equal(3, Regex.Matches(html, "<script src=""WebResource.axd\?d=").Count)
         Assert.Contains("</div><input name=""zoomLevel"" id=""zoomLevel"" type=""hidden"" /><input name=""centerLocation"" id=""centerLocation"" type=""hidden"" />", html)
         Assert.StartsWith("var mDiv = document.getElementById('mapDiv');var map_options = {zoom: 5,center: new google.maps.LatLng(47.6,-122.3),mapTypeId: google.maps.MapTypeId.ROADMAP,", js)

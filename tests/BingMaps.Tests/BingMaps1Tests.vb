@@ -24,8 +24,8 @@ Public Class BingMaps1Tests
 
         Assert.Contains("<div id=""mapDiv"" style=""width:500px;height:500px;position:absolute;"">", html)
         Assert.Equal(2, Regex.Matches(html, "<script src=""WebResource.axd\?d=").Count)
-        Assert.Contains("<script src=""http://ecn.dev.virtualearth.net/mapcontrol/mapcontrol.ashx?v=7.0""", html)
-        Assert.Contains("<script src=""http://ajax.aspnetcdn.com/ajax/jQuery/jquery-1.6.2.min.js""", html)
+        Assert.Contains("<script src=""https://ecn.dev.virtualearth.net/mapcontrol/mapcontrol.ashx?v=7.0""", html)
+        Assert.Contains("<script src=""https://ajax.aspnetcdn.com/ajax/jQuery/jquery-1.6.2.min.js""", html)
         Assert.Contains("Microsoft.Maps.moduleLoaded('addPin');var map_Main_mapOptions = {credentials: ""KEY"",mapTypeId: Microsoft.Maps.MapTypeId.aerial,zoom: 9,center: new Microsoft.Maps.Location(45.25, -122.75),showScaleBar: false,padding: 1,enableClickableLogo: false,enableSearchLogo: false,showDashboard: true,showMapTypeSelector: true,disablePanning: true,disableZooming: false,showBreadcrumb: false,disableBirdseye: false,animate: true,labelOverlay: Microsoft.Maps.LabelOverlay.hidden};", html)
         Assert.Contains("var map_Main = new Microsoft.Maps.Map(document.getElementById(""mapDiv""), map_Main_mapOptions);", html)
     End Sub

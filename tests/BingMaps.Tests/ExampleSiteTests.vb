@@ -8,7 +8,7 @@ Public Class ExampleSiteTests
         Assert.Contains("<div id=""mapDiv"" style=""width:800px;height:500px;position:absolute;"">", html)
         Assert.Matches("<head>[\s\S]*href=""BingMaps.css""[\s\S]*</head>", html)
         Assert.Equal(4, Regex.Matches(html, "<script src=""/WebResource.axd\?d=").Count)
-        Assert.Contains("<script src=""http://ecn.dev.virtualearth.net/mapcontrol/mapcontrol.ashx?v=7.0""", html)
+        Assert.Contains("<script src=""https://ecn.dev.virtualearth.net/mapcontrol/mapcontrol.ashx?v=7.0""", html)
         Assert.Contains("Microsoft.Maps.loadModule('Microsoft.Maps.Themes.BingTheme', { callback: function(){", html)
         Assert.Contains("mapTypeId: Microsoft.Maps.MapTypeId.road", html)
         For Each pin As String In {"UW02", "UW03", "UW04", "FW01", "FW02", "FW03", "aPP", "ppC", "aBB", "aPP2"}

@@ -70,16 +70,16 @@ Public Module Harness
     End Function
 
     ''' <summary>
-    ''' Opens the address in headless chromium, with the map hosts sent to run.sh's server, and
-    ''' returns the page's DOM once its scripts have run.
+    ''' Opens the address in headless chromium, with the map hosts sent to run.sh's server over HTTPS
+    ''' (whose certificate it takes), and returns the page's DOM once its scripts have run.
     ''' </summary>
     Public Function Chromium(url As String) As String
-        Dim port As String = New Uri(SiteUrl).Port.ToString()
+        Dim port As String = If(Environment.GetEnvironmentVariable("BINGMAPS_TLS_PORT"), "8443")
         Dim profile As String = Path.Combine(Path.GetTempPath(), "chromium-" & Guid.NewGuid().ToString("N"))
         Dim rules As String = String.Join(", ", {"ecn.dev.virtualearth.net", "maps.google.com", "ajax.aspnetcdn.com"}.Select(Function(h) "MAP " & h & " 127.0.0.1:" & port))
         Dim start As New ProcessStartInfo("chromium", String.Join(" ", {
             "--headless", "--no-sandbox", "--disable-gpu", "--disable-quic", "--no-first-run",
-            "--disable-background-networking", "--disable-component-update", "--disable-sync",
+            "--disable-background-networking", "--disable-component-update", "--disable-sync", "--ignore-certificate-errors",
             "--user-data-dir=" & profile, "--host-resolver-rules=""" & rules & """",
             "--virtual-time-budget=3000", "--dump-dom", """" & url & """"})) With {
             .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
