@@ -14,9 +14,10 @@ Public Class BingMap
     Inherits WebControl
 
     ''' <summary>
-    ''' Fixed id of the map div. printMap refers to it by this literal.
+    ''' The map div's id is the map variable name and this, "mapDiv" for the default "map", so each
+    ''' map on a page has its own div and startup script. printMap and printMap1 build it the same way.
     ''' </summary>
-    Const ContainerId As String = "mapDiv"
+    Const ContainerId As String = "Div"
     Const DefaultContainerTag As String = "div"
     Const BingMapRootName As String = "map"
     Const BingMapControlHref As String = "https://ecn.dev.virtualearth.net/mapcontrol/mapcontrol.ashx?v={0}"
@@ -27,11 +28,22 @@ Public Class BingMap
 
     Dim ChangeColor As String = ""
     ''' <summary>
-    ''' Shared, so there is one list for every BingMap in the process. Each BingMap constructor
-    ''' replaces it, and PushPin.AddInfoBox adds to it through the class name rather than through a
-    ''' map instance.
+    ''' The list of the map that this thread built last: each BingMap constructor starts a new one,
+    ''' which that map keeps and renders, and PushPin.AddInfoBox adds to it through the class name
+    ''' rather than through a map instance. So each request's pins reach the map that it built, and
+    ''' a map keeps its boxes when others are built.
     ''' </summary>
     Public Shared Property InfoBoxes() As List(Of InfoBox)
+        Get
+            If _threadInfoBoxes Is Nothing Then _threadInfoBoxes = New List(Of InfoBox)
+            Return _threadInfoBoxes
+        End Get
+        Set(ByVal value As List(Of InfoBox))
+            _threadInfoBoxes = value
+        End Set
+    End Property
+    <ThreadStatic> Private Shared _threadInfoBoxes As List(Of InfoBox)
+    Dim _infoBoxes As List(Of InfoBox)
     Public Property CustomizeOverlays() As Boolean = False
     Public Property DisableKeyboardInput() As Boolean = False
     Public Property ShowTraffic() As Boolean = False
@@ -224,7 +236,7 @@ Public Class BingMap
         nInfo.Lng = Lng
         nInfo.Pushpin = sID
 
-        InfoBoxes.Add(nInfo)
+        _infoBoxes.Add(nInfo)
 
         Return nInfo
 
@@ -277,7 +289,7 @@ Public Class BingMap
         ' must match those members apart from case. For example, Aerial gives MapTypeId.aerial.
         sb.AppendFormat(CultureInfo.InvariantCulture, "mapTypeId: Microsoft.Maps.MapTypeId.{0},", CType(MapType, MapTypeIDEnum).ToString.ToLower)
         sb.AppendFormat(CultureInfo.InvariantCulture, "zoom: {0},", Zoom.ToString)
-        sb.AppendFormat(CultureInfo.InvariantCulture, "center: new Microsoft.Maps.Location({0}, {1}),", Lat.ToString, Lng.ToString)
+        sb.AppendFormat(CultureInfo.InvariantCulture, "center: new Microsoft.Maps.Location({0}, {1}),", Lat.ToString(CultureInfo.InvariantCulture), Lng.ToString(CultureInfo.InvariantCulture))
         ' Boolean.ToString gives "True" or "False"; ToLower turns these into the JavaScript
         ' literals true and false.
         sb.AppendFormat(CultureInfo.InvariantCulture, "showScaleBar: {0},", ShowScaleBar.ToString.ToLower)
@@ -390,7 +402,8 @@ Public Class BingMap
         ' js and Scripts must exist before the AddScript calls below, which write to both.
         js = New StringBuilder
         Layers = New List(Of Layer)
-        InfoBoxes = New List(Of InfoBox)
+        _infoBoxes = New List(Of InfoBox)
+        InfoBoxes = _infoBoxes
         Scripts = New List(Of Script)
 
         ' With days set, the cookie expires that many days ahead (days × 86,400,000 ms); without
@@ -420,7 +433,7 @@ Public Class BingMap
 
         ' Each time the view stops changing, stores "lat:lng:zoom" in the LastLocation cookie for
         ' 30 days. getLastPosition returns that raw string, or null.
-        AddScript("mapViewChanged", "", "var curLocation = <map>.getCenter();", "var curLat = curLocation.latitude;", "var curLon = curLocation.longitude;", "createCookie('LastLocation', curLat + ':' + curLon + ':' + map.getZoom(), 30);")
+        AddScript("mapViewChanged", "", "var curLocation = <map>.getCenter();", "var curLat = curLocation.latitude;", "var curLon = curLocation.longitude;", "createCookie('LastLocation', curLat + ':' + curLon + ':' + <map>.getZoom(), 30);")
         AddScript("getLastPosition", "", "var lastloc = readCookie('LastLocation');", "return lastloc;")
 
 
@@ -434,7 +447,7 @@ Public Class BingMap
                   "pwin.document.close();",
                   "setTimeout(function(){pwin.close();},1000);")
 
-        AddScript("printMap", "", "printSelection(document.getElementById('mapDiv'));return false;")
+        AddScript("printMap", "", "printSelection(document.getElementById('<map>Div'));return false;")
 
         ' Removes the entity that raised the event, found by its index in the map's entities.
         AddScript("removePin", "e", "var indexOfPinToRemove = <map>.entities.indexOf(e.target);", "<map>.entities.removeAt(indexOfPinToRemove);")
@@ -444,7 +457,7 @@ Public Class BingMap
 
         AddScript("SetZoom", "e", "<map>.setView({zoom:e});")
         AddScript("SetCenter", "lat,lng", "var <map>_Center = new Microsoft.Maps.Location(lat,lng);", "<map>.setView({center: <map>_Center});")
-        AddScript("GetCenter", "", "return <map>.GetCenter;")
+        AddScript("GetCenter", "", "return <map>.getCenter();")
         AddScript("GetMapEntity", "id", "return <map>.entities.get(id);")
 
 
@@ -464,7 +477,7 @@ Public Class BingMap
                       "var map_loc = e.target.tryPixelToLocation(map_point);",
                   "}")
 
-        AddScript("printMap1", "", "$('mapDiv').printElement();")
+        AddScript("printMap1", "", "$('#<map>Div').printElement();")
 
     End Sub
     ''' <summary>
@@ -520,7 +533,7 @@ Public Class BingMap
     Protected Overrides Sub Render(ByVal writer As HtmlTextWriter)
 
         ' Render the map container
-        writer.AddAttribute(HtmlTextWriterAttribute.Id, ContainerId)
+        writer.AddAttribute(HtmlTextWriterAttribute.Id, BingMapVariableName & ContainerId)
         writer.AddStyleAttribute(HtmlTextWriterStyle.Width, Width.ToString())
         writer.AddStyleAttribute(HtmlTextWriterStyle.Height, Height.ToString())
         writer.AddStyleAttribute(HtmlTextWriterStyle.Position, "absolute")
@@ -547,9 +560,8 @@ Public Class BingMap
         js.AppendFormat(CultureInfo.InvariantCulture, "var {0}_mapOptions = {{{1}}};", BingMapVariableName, GetOptions)
         If UseNewLine Then js.AppendLine()
 
-        ' The map is attached to the div by the fixed ContainerId, the same id that printMap looks
-        ' up.
-        js.AppendFormat(CultureInfo.InvariantCulture, "var {0} = new Microsoft.Maps.Map(document.getElementById(""{1}""), {0}_mapOptions);", BingMapVariableName, ContainerId)
+        ' The map is attached to its own div, the same id that printMap looks up.
+        js.AppendFormat(CultureInfo.InvariantCulture, "var {0} = new Microsoft.Maps.Map(document.getElementById(""{0}{1}""), {0}_mapOptions);", BingMapVariableName, ContainerId)
         If UseNewLine Then js.AppendLine()
 
         For Each cLayer As Layer In Layers
@@ -609,7 +621,7 @@ Public Class BingMap
         ' Info boxes are emitted after all layers because each one names its pushpin variable in
         ' its options and event handlers. Moving this loop above the layers would use those
         ' variables before they are assigned.
-        For Each KI As InfoBox In InfoBoxes
+        For Each KI As InfoBox In _infoBoxes
             KI.Render(js, BingMapVariableName)
         Next
         js.AppendFormat(CultureInfo.InvariantCulture, "{0}.entities.push({0}_InforBoxes);", BingMapVariableName)
@@ -653,9 +665,9 @@ Public Class BingMap
         Result = js.ToString
 
         ' RegisterStartupScript places this script near the end of the form, after the container
-        ' div written above, so getElementById can find the div. The key is ContainerId, so a
-        ' second registration with the same type and key is ignored.
-        Page.ClientScript.RegisterStartupScript(Me.GetType, ContainerId, js.ToString, True)
+        ' div written above, so getElementById can find the div. The key is the div's id, so a
+        ' second registration for the same map is ignored.
+        Page.ClientScript.RegisterStartupScript(Me.GetType, BingMapVariableName & ContainerId, js.ToString, True)
 
     End Sub
     ''' <summary>
@@ -706,10 +718,10 @@ Public Class BingMap
 
         Dim js As New StringBuilder
 
-        js.AppendFormat(CultureInfo.InvariantCulture, "var {0}_polygonToChange = map.entities.get({0});", PolygonID)
+        js.AppendFormat(CultureInfo.InvariantCulture, "var {0}_polygonToChange = {0};", PolygonID)
         If UseNewLine Then js.AppendLine()
 
-        js.AppendFormat(CultureInfo.InvariantCulture, "{0}_polygonToChange.setOptions({{fillColor: {1}, strokeColor: {2}}});", PolygonID, GetARGB(FillColor), GetARGB(StrokeColor))
+        js.AppendFormat(CultureInfo.InvariantCulture, "{0}_polygonToChange.setOptions({{fillColor: new Microsoft.Maps.Color({1}), strokeColor: new Microsoft.Maps.Color({2})}});", PolygonID, GetARGB(FillColor), GetARGB(StrokeColor))
         If UseNewLine Then js.AppendLine()
 
         ' Replaces the stored script rather than appending, so only the last call is rendered.
@@ -759,6 +771,9 @@ Public Class BingMap
             Polygons = New List(Of Polygon)
         End Sub
         Sub New(ByVal sDescription As String)
+            Pushpins = New List(Of PushPin)
+            Polylines = New List(Of Polyline)
+            Polygons = New List(Of Polygon)
             Description = sDescription
         End Sub
         Public Sub AddPushpin(ByVal nPushPin As PushPin)
@@ -862,6 +877,7 @@ Public Class BingMap
             Points = New List(Of Point)
         End Sub
         Sub New(ByVal sDescription As String)
+            Points = New List(Of Point)
             Description = sDescription
         End Sub
         ''' <summary>
@@ -956,6 +972,7 @@ Public Class BingMap
         Public Property Description() As String = ""
 
         Sub New(ByVal sDescription As String)
+            Points = New List(Of Point)
             Description = sDescription
         End Sub
 
@@ -1068,7 +1085,7 @@ Public Class BingMap
         End Sub
         Public Sub Render(ByVal js As StringBuilder, ByVal RenderTo As String)
 
-            js.AppendFormat(CultureInfo.InvariantCulture, "var {0}_pnIboxLoc = new Microsoft.Maps.Location({1},{2});", ID, Lat.ToString, Lng.ToString)
+            js.AppendFormat(CultureInfo.InvariantCulture, "var {0}_pnIboxLoc = new Microsoft.Maps.Location({1},{2});", ID, Lat.ToString(CultureInfo.InvariantCulture), Lng.ToString(CultureInfo.InvariantCulture))
             If UseNewLine Then js.AppendLine()
 
             js.AppendFormat(CultureInfo.InvariantCulture, "var {0} = new Microsoft.Maps.Infobox({0}_pnIboxLoc, {{{1}}});", ID, GetOptions)
