@@ -2036,7 +2036,7 @@ Public Class BingMap
     ''' sPathName &amp; sFileName, e.g. "C:\data\" &amp; "parcels.dbf".
     ''' </summary>
     Public Function ImportDBF(sPathName As String, sFileName As String) As DataTable
-        Dim conn As OdbcConnection
+        Dim conn As OdbcConnection = Nothing
         Dim cmd As OdbcCommand
         Dim dbfTable As DataTable
 
@@ -2062,6 +2062,9 @@ Public Class BingMap
             ' Any failure, including the check above, surfaces as a plain Exception carrying only
             ' the original message.
             Throw New Exception(ex.Message)
+        Finally
+            ' A failed query or load releases the connection too.
+            If conn IsNot Nothing Then conn.Close()
         End Try
     End Function
 
