@@ -287,7 +287,7 @@ Public Class BingMap
         sb.AppendFormat(CultureInfo.InvariantCulture, "credentials: ""{0}"",", BingMapKey)
         ' The lower-cased enum name is used as a member of Microsoft.Maps.MapTypeId, so enum names
         ' must match those members apart from case. For example, Aerial gives MapTypeId.aerial.
-        sb.AppendFormat(CultureInfo.InvariantCulture, "mapTypeId: Microsoft.Maps.MapTypeId.{0},", CType(MapType, MapTypeIDEnum).ToString.ToLower)
+        sb.AppendFormat(CultureInfo.InvariantCulture, "mapTypeId: Microsoft.Maps.MapTypeId.{0},", MapType.ToString.ToLower)
         sb.AppendFormat(CultureInfo.InvariantCulture, "zoom: {0},", Zoom.ToString)
         sb.AppendFormat(CultureInfo.InvariantCulture, "center: new Microsoft.Maps.Location({0}, {1}),", Lat.ToString(CultureInfo.InvariantCulture), Lng.ToString(CultureInfo.InvariantCulture))
         ' Boolean.ToString gives "True" or "False"; ToLower turns these into the JavaScript
@@ -389,7 +389,7 @@ Public Class BingMap
 
         ' ApiVersion fills the v= query parameter, for example "7.0".
         Page.ClientScript.RegisterClientScriptInclude(GetType(BingMap), "BingMapsApi", String.Format(CultureInfo.InvariantCulture, BingMapControlHref, ApiVersion))
-        Page.ClientScript.RegisterClientScriptInclude(GetType(BingMap), "JQuery", String.Format(CultureInfo.InvariantCulture, JQuery))
+        Page.ClientScript.RegisterClientScriptInclude(GetType(BingMap), "JQuery", JQuery)
 
     End Sub
     Protected Overrides Sub RenderContents(ByVal writer As HtmlTextWriter)
@@ -534,8 +534,8 @@ Public Class BingMap
 
         ' Render the map container
         writer.AddAttribute(HtmlTextWriterAttribute.Id, BingMapVariableName & ContainerId)
-        writer.AddStyleAttribute(HtmlTextWriterStyle.Width, Width.ToString())
-        writer.AddStyleAttribute(HtmlTextWriterStyle.Height, Height.ToString())
+        writer.AddStyleAttribute(HtmlTextWriterStyle.Width, Width)
+        writer.AddStyleAttribute(HtmlTextWriterStyle.Height, Height)
         writer.AddStyleAttribute(HtmlTextWriterStyle.Position, "absolute")
         writer.RenderBeginTag(DefaultContainerTag)
         writer.RenderEndTag()
@@ -1167,7 +1167,7 @@ Public Class BingMap
             sb.AppendFormat(CultureInfo.InvariantCulture, "zIndex: {0},", zIndex.ToString)
 
             ' Written as a bare variable name, which links the box to that pushpin object.
-            If Len(Pushpin) > 0 Then sb.AppendFormat(CultureInfo.InvariantCulture, "pushpin: {0},", Pushpin.ToString)
+            If Len(Pushpin) > 0 Then sb.AppendFormat(CultureInfo.InvariantCulture, "pushpin: {0},", Pushpin)
             If Len(HTMLContent) > 0 Then sb.AppendFormat(CultureInfo.InvariantCulture, "htmlContent: ""{0}"",", HttpUtility.JavaScriptStringEncode(HTMLContent))
 
             Return RemDelim(sb.ToString, ",")
@@ -1364,8 +1364,7 @@ Public Class BingMap
             Dim nInfo As InfoBox = AddInfoBox(sTitle, sDescription, False, False)
             nInfo.ShowTitle = True
             nInfo.ShowCloseButton = False
-            ' Width is a String; 300 is converted to "300".
-            nInfo.Width = 300
+            nInfo.Width = "300"
 
             Return nInfo
 

@@ -947,7 +947,7 @@ Public Class BingMap
                 If Len(Pushpin) > 0 Then
                     ' Written as a bare identifier, so it refers to the pin's script variable, not
                     ' to a string.
-                    options.AppendFormat(CultureInfo.InvariantCulture, "pushpin: {0},", Pushpin.ToString())
+                    options.AppendFormat(CultureInfo.InvariantCulture, "pushpin: {0},", Pushpin)
                 End If
                 If Len(HTMLContent) > 0 Then
                     ' Double quotes work here because JavaScriptStringEncode escapes both kinds of
@@ -1243,7 +1243,7 @@ Public Class BingMap
             nBox.ImageURL = Me.ImageURL
             nBox.LinkText = Me.LinkText
             nBox.LinkURL = Me.LinkURL
-            nBox.Width = CStr(300)
+            nBox.Width = "300"
 
             Return nBox
 
@@ -1681,7 +1681,7 @@ Public Class BingMap
     Public Sub RemoveLayer(ByVal sID As String)
         Dim i As Integer
         For i = 0 To Layers.Count - 1
-            Dim CurID = Layers(i).ID.ToString().ToLower()
+            Dim CurID = Layers(i).ID.ToLower()
             ' Exit For right after RemoveAt keeps the loop from indexing past the shortened list.
             If sID.ToLower() = CurID Then
                 RemoveInfoBoxesOf(Layers(i).Pushpins)
@@ -1695,7 +1695,7 @@ Public Class BingMap
     Public Sub RemoveLayerByDescription(ByVal sDescription As String)
         Dim i As Integer
         For i = 0 To Layers.Count - 1
-            Dim curDesc = Layers(i).Description.ToString().ToLower()
+            Dim curDesc = Layers(i).Description.ToLower()
             If sDescription.ToLower() = curDesc Then
                 RemoveInfoBoxesOf(Layers(i).Pushpins)
                 Layers.RemoveAt(i)
@@ -2148,8 +2148,8 @@ Public Class BingMap
         ' BingMap on the same page would reuse both names, and its startup script would be dropped
         ' by the duplicate key used below.
         writer.AddAttribute(HtmlTextWriterAttribute.Id, ContainerId)
-        writer.AddStyleAttribute(HtmlTextWriterStyle.Width, Width.ToString())
-        writer.AddStyleAttribute(HtmlTextWriterStyle.Height, Height.ToString())
+        writer.AddStyleAttribute(HtmlTextWriterStyle.Width, Width)
+        writer.AddStyleAttribute(HtmlTextWriterStyle.Height, Height)
         ' The position is absolute, so the map is placed relative to its nearest positioned
         ' ancestor.
         writer.AddStyleAttribute(HtmlTextWriterStyle.Position, "absolute")

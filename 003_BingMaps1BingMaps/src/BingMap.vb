@@ -445,7 +445,7 @@ Public Class BingMap
         ' control and jQuery only once. ApiVersion fills the v parameter of the control
         ' address.
         Page.ClientScript.RegisterClientScriptInclude(GetType(BingMap), "BingMapsApi", String.Format(CultureInfo.InvariantCulture, BingMapControlHref, ApiVersion))
-        Page.ClientScript.RegisterClientScriptInclude(GetType(BingMap), "JQuery", String.Format(CultureInfo.InvariantCulture, JQuery))
+        Page.ClientScript.RegisterClientScriptInclude(GetType(BingMap), "JQuery", JQuery)
     End Sub
 
     Protected Overrides Sub RenderContents(ByVal writer As HtmlTextWriter)
@@ -956,8 +956,8 @@ Public Class BingMap
         If Not HasContainer Then
             ' Render default container on the page.
             writer.AddAttribute(HtmlTextWriterAttribute.Id, DefaultContainerId)
-            writer.AddStyleAttribute(HtmlTextWriterStyle.Width, Width.ToString)
-            writer.AddStyleAttribute(HtmlTextWriterStyle.Height, Height.ToString)
+            writer.AddStyleAttribute(HtmlTextWriterStyle.Width, Width)
+            writer.AddStyleAttribute(HtmlTextWriterStyle.Height, Height)
             writer.AddStyleAttribute(HtmlTextWriterStyle.Position, "absolute")
 
             writer.RenderBeginTag(DefaultContainerTag)
