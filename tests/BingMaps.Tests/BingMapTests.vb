@@ -1,6 +1,6 @@
 Imports Bing = BingMaps.BingMaps
 
-''' <summary>The BingMap control (001): its jobs B1-B10 and B12, run on a page, then their rules.</summary>
+''' <summary>The BingMap control: its features, run on a page, then their rules.</summary>
 Public Class BingMapTests
 
     Private Shared Function NewMap(Optional google As Boolean = False) As Bing.BingMap

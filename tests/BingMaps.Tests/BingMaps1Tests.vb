@@ -1,6 +1,6 @@
 Imports Bing1 = BingMaps1.BingMaps
 
-''' <summary>The BingMaps1 control (003): its jobs C1-C7 on a page, then the rules they rest on.</summary>
+''' <summary>The BingMaps1 control: its features on a page, then the rules they rest on.</summary>
 Public Class BingMaps1Tests
 
     Private Shared Function NewMap() As Bing1.BingMap

@@ -1,4 +1,4 @@
-''' <summary>The example site as run.sh serves it (E1, E2), and the scripts the controls embed.</summary>
+''' <summary>The example site as run.sh serves it, and the scripts the controls embed.</summary>
 Public Class ExampleSiteTests
 
     <Fact>

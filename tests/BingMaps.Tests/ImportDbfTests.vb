@@ -1,6 +1,6 @@
 Imports Bing = BingMaps.BingMaps
 
-''' <summary>BingMap.ImportDBF (B11), through ODBC and the dBase driver that run.sh registers.</summary>
+''' <summary>BingMap.ImportDBF, through ODBC and the dBase driver that run.sh registers.</summary>
 Public Class ImportDbfTests
     Implements IDisposable
 
