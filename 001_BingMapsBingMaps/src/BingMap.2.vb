@@ -701,7 +701,7 @@ Public Class BingMap
 
             ' LocationRect.fromLocations needs at least one location. With no points nothing is
             ' emitted and the view is unchanged.
-            If Points.Count - 1 >= 0 Then
+            If Points.Count > 0 Then
                 js.AppendFormat(CultureInfo.InvariantCulture, "var {0}_bounds = Microsoft.Maps.LocationRect.fromLocations({1});", RenderTo, Vertices.ToString)
                 ' Each ZoomToPoints shape in a layer declares "<layer>_bounds" again. JavaScript
                 ' allows a repeated var, and the last setView wins.
@@ -836,7 +836,7 @@ Public Class BingMap
             If OfType = LayerType.Pushpin Then
                 Dim nPushPin As New PushPin(sID, Lat, Lng, "", IconURL)
                 AddPushpin(nPushPin)
-                Dim nIBox As InfoBox = nPushPin.AddInfoBox("", Description, InfoBoxVisible, ShowOnClickOnly)
+                nPushPin.AddInfoBox("", Description, InfoBoxVisible, ShowOnClickOnly)
                 Return nPushPin
             Else
                 Throw New Exception("The layer type is not of type polyline.")

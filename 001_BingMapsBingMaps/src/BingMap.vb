@@ -97,9 +97,8 @@ Public Class BingMap
                     End If
                 Next
 
-                ' True whenever there is at least one point. With none, neither the bounds
-                ' variable nor the view change is written.
-                If Points.Count - 1 >= 0 Then
+                ' With no points, neither the bounds variable nor the view change is written.
+                If Points.Count > 0 Then
                     js.AppendFormat(CultureInfo.InvariantCulture, "var {0}_bounds = new google.maps.LatLngBounds({1});", RenderTo, sb.ToString())
                     js.AppendFormat(CultureInfo.InvariantCulture, "{0}.fitBounds({1}_bounds);", MapName, RenderTo)
                     If UseNewLine Then
@@ -117,7 +116,7 @@ Public Class BingMap
                     End If
                 Next
 
-                If Points.Count - 1 >= 0 Then
+                If Points.Count > 0 Then
                     ' The points (47.6, -122.3) and (47.7, -122.1) yield fromLocations(new
                     ' Microsoft.Maps.Location(47.6, -122.3),new Microsoft.Maps.Location(47.7,
                     ' -122.1)). The invariant culture keeps the decimal point a dot whatever the
@@ -469,7 +468,7 @@ Public Class BingMap
             If OfType = LayerType.Pushpin Then
                 Dim nPin As New PushPin(sID, Lat, Lng, "", IconURL)
                 AddPushpin(nPin)
-                Dim newBox As InfoBox = nPin.AddInfoBox("", Description, InfoBoxVisible, ShowOnClickOnly)
+                nPin.AddInfoBox("", Description, InfoBoxVisible, ShowOnClickOnly)
                 Return (nPin)
             Else
                 Throw New Exception("The layer type is not of type pushpin.")

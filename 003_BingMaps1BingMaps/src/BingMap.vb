@@ -994,10 +994,10 @@ Public Class BingMap
             End If
         Next
 
-        ' Count - 1 >= 0 means at least one point was added. With none, the map keeps the
-        ' center and zoom from its options. When bounds are set, they replace that view:
-        ' points 45.5,-122.3 and 45.7,-122.7 give a rectangle spanning both.
-        If _Boundaries.Count - 1 >= 0 Then
+        ' With no points added, the map keeps the center and zoom from its options. When bounds
+        ' are set, they replace that view: points 45.5,-122.3 and 45.7,-122.7 give a rectangle
+        ' spanning both.
+        If _Boundaries.Count > 0 Then
             js.AppendFormat(CultureInfo.InvariantCulture, "var {0}_Boundaries = Microsoft.Maps.LocationRect.fromLocations({1});", BingMapVariableName, sPointString.ToString)
             js.AppendFormat(CultureInfo.InvariantCulture, "{0}.setView({{bounds: {0}_Boundaries}});", BingMapVariableName)
             If UseNewLine Then
