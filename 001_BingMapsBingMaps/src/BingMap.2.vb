@@ -17,7 +17,7 @@ Public Class BingMap
     ''' The map div's id is the map variable name and this, "mapDiv" for the default "map", so each
     ''' map on a page has its own div and startup script. printMap and printMap1 build it the same way.
     ''' </summary>
-    Const ContainerId As String = "Div"
+    Const ContainerIdSuffix As String = "Div"
     Const DefaultContainerTag As String = "div"
     Const BingMapRootName As String = "map"
     Const BingMapControlHref As String = "https://ecn.dev.virtualearth.net/mapcontrol/mapcontrol.ashx?v={0}"
@@ -533,7 +533,7 @@ Public Class BingMap
     Protected Overrides Sub Render(ByVal writer As HtmlTextWriter)
 
         ' Render the map container
-        writer.AddAttribute(HtmlTextWriterAttribute.Id, BingMapVariableName & ContainerId)
+        writer.AddAttribute(HtmlTextWriterAttribute.Id, BingMapVariableName & ContainerIdSuffix)
         writer.AddStyleAttribute(HtmlTextWriterStyle.Width, Width)
         writer.AddStyleAttribute(HtmlTextWriterStyle.Height, Height)
         writer.AddStyleAttribute(HtmlTextWriterStyle.Position, "absolute")
@@ -561,7 +561,7 @@ Public Class BingMap
         If UseNewLine Then js.AppendLine()
 
         ' The map is attached to its own div, the same id that printMap looks up.
-        js.AppendFormat(CultureInfo.InvariantCulture, "var {0} = new Microsoft.Maps.Map(document.getElementById(""{0}{1}""), {0}_mapOptions);", BingMapVariableName, ContainerId)
+        js.AppendFormat(CultureInfo.InvariantCulture, "var {0} = new Microsoft.Maps.Map(document.getElementById(""{0}{1}""), {0}_mapOptions);", BingMapVariableName, ContainerIdSuffix)
         If UseNewLine Then js.AppendLine()
 
         For Each cLayer As Layer In Layers
@@ -621,8 +621,8 @@ Public Class BingMap
         ' Info boxes are emitted after all layers because each one names its pushpin variable in
         ' its options and event handlers. Moving this loop above the layers would use those
         ' variables before they are assigned.
-        For Each KI As InfoBox In _infoBoxes
-            KI.Render(js, BingMapVariableName)
+        For Each cInfoBox As InfoBox In _infoBoxes
+            cInfoBox.Render(js, BingMapVariableName)
         Next
         js.AppendFormat(CultureInfo.InvariantCulture, "{0}.entities.push({0}_InforBoxes);", BingMapVariableName)
         If UseNewLine Then js.AppendLine()
@@ -667,7 +667,7 @@ Public Class BingMap
         ' RegisterStartupScript places this script near the end of the form, after the container
         ' div written above, so getElementById can find the div. The key is the div's id, so a
         ' second registration for the same map is ignored.
-        Page.ClientScript.RegisterStartupScript(Me.GetType, BingMapVariableName & ContainerId, js.ToString, True)
+        Page.ClientScript.RegisterStartupScript(Me.GetType, BingMapVariableName & ContainerIdSuffix, js.ToString, True)
 
     End Sub
     ''' <summary>
