@@ -10,7 +10,7 @@ RUN=$ROOT/.run
 PORT=${BINGMAPS_PORT:-8080}
 FCGI=${BINGMAPS_FCGI_PORT:-9123}
 TLS=${BINGMAPS_TLS_PORT:-8443}
-SITE=$ROOT/002_BingMapsExample/src
+SITE=$ROOT/src/BingMapsExample
 export MONO_IOMAP=all ODBCSYSINI=$RUN/odbc BINGMAPS_URL=http://127.0.0.1:$PORT BINGMAPS_TLS_PORT=$TLS
 
 install() {
@@ -29,7 +29,7 @@ build() {
     mkdir -p "$RUN/odbc"
     gcc -shared -fPIC -O2 -o "$RUN/odbc/libdbase-stand-in.so" stubs/odbc/dbase.c
     printf '[Microsoft dBase Driver (*.dbf)]\nDescription = dBase stand-in (stubs/odbc)\nDriver = %s\n' "$RUN/odbc/libdbase-stand-in.so" > "$RUN/odbc/odbcinst.ini"
-    dotnet build 002_BingMapsExample/src/BingMapsExample.vbproj
+    dotnet build src/BingMapsExample/BingMapsExample.vbproj
     dotnet build tests/TestSite/TestSite.vbproj
     dotnet build tests/BingMaps.Tests/BingMaps.Tests.vbproj
 }
